@@ -87,7 +87,7 @@ Public Class ClsInstall
             ' open through its file association, and WindowStyle Hidden is the setting that hides
             ' the window.
             ProcOBJ = System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo() With _
-                                {.CreateNoWindow = True, .FileName = strCommand, .Arguments = strArgs, _
+                                {.CreateNoWindow = True, .FileName = strCommand.Replace("""", String.Empty), .Arguments = strArgs, _
                                  .WindowStyle = ProcessWindowStyle.Hidden})
 
             ProcOBJ.PriorityClass = System.Diagnostics.ProcessPriorityClass.Normal
@@ -421,7 +421,7 @@ Public Class ClsInstall
 
             Dim ProcOBJ As System.Diagnostics.Process
             ProcOBJ = System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo() With _
-                                {.CreateNoWindow = True, .FileName = strCommand, .Arguments = "/q", _
+                                {.CreateNoWindow = True, .FileName = strCommand.Replace("""", String.Empty), .Arguments = "/q", _
                                  .WindowStyle = ProcessWindowStyle.Hidden})
 
             ProcOBJ.PriorityClass = System.Diagnostics.ProcessPriorityClass.Normal
