@@ -39,6 +39,11 @@ Friend Class Machine
             File.Copy(standIn, Path.Combine(Media, name))
         Next
 
+        Restart()
+    End Sub
+
+    ''' <summary>The program's module state at its start values, as a new process of it begins.</summary>
+    Public Shared Sub Restart()
         Common.iTERANCount = 0
         Common.statusID = 0
         Common.installMode = 0
