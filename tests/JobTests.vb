@@ -3,12 +3,7 @@ Public Class JobTests
     <Fact>
     Public Sub FreshInstallRegistersThePrerequisitesAndTheApplication()
         Dim machine As New Machine
-        Using person As New Person
-            Dim run As MainSteps.Run = MainSteps.RunAfterOSCheck(machine.Media)
-            Assert.Equal(1, run.Situation)
-            Assert.Equal(0, run.Code)
-            Assert.Empty(person.Messages)
-        End Using
+        Assert.Equal(1, MainSteps.RunCleanly(machine.Media))
         Assert.Equal(393295, machine.Value("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4\Full", "Release"))
         Assert.Contains("Crystal Reports Basic Runtime for Visual Studio 2008", machine.Products())
         Assert.Contains("iTERAN／AE", machine.Products())
@@ -52,12 +47,7 @@ Public Class JobTests
     Public Sub UpgradeOf5SeriesBacksUpUninstallsInstallsAndCarriesEverythingOver()
         Dim machine As New Machine
         Dim oldFolder As String = Install5(machine)
-        Using person As New Person
-            Dim run As MainSteps.Run = MainSteps.RunAfterOSCheck(machine.Media)
-            Assert.Equal(0, run.Situation)
-            Assert.Equal(0, run.Code)
-            Assert.Empty(person.Messages)
-        End Using
+        Assert.Equal(0, MainSteps.RunCleanly(machine.Media))
         Dim backup As String = Directory.GetDirectories(Machine.BackupRoot, "upGrade_*").Single()
         Assert.True(File.Exists(Path.Combine(backup, "iTERANver5.2.0", "comm", "comm.ini")))
         Assert.False(Directory.Exists(oldFolder))
@@ -74,12 +64,7 @@ Public Class JobTests
         machine.Install("iTERAN／AE", "7.0.0", installed)
         Machine.WriteVersion(Path.Combine(machine.Media, "verup"), "7.1.0")
         Machine.WriteFile(Path.Combine(machine.Media, "verup", "rpt", "new.rpt"), "new report")
-        Using person As New Person
-            Dim run As MainSteps.Run = MainSteps.RunAfterOSCheck(machine.Media)
-            Assert.Equal(8, run.Situation)
-            Assert.Equal(0, run.Code)
-            Assert.Empty(person.Messages)
-        End Using
+        Assert.Equal(8, MainSteps.RunCleanly(machine.Media))
         Assert.Equal(393295, machine.Value("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4\Full", "Release"))
         Assert.Equal("7.1.0", New ClsConfirm().GetVersion(installed))
         Assert.Equal("new report", File.ReadAllText(Path.Combine(installed, "rpt", "new.rpt")))

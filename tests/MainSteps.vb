@@ -16,6 +16,8 @@ Friend Module MainSteps
         Public Situation As Integer = -1
         ''' <summary>What runInstall returned, or 99 and 0 as Main reports ErrorFlag.</summary>
         Public Code As Integer
+        ''' <summary>The text of each message box the run showed.</summary>
+        Public Messages As List(Of String)
     End Class
 
     Public Function FormOf(ByVal dialog As ProgressDialog) As frmMain
@@ -39,7 +41,24 @@ Friend Module MainSteps
         Return dialog
     End Function
 
-    Public Function RunAfterOSCheck(ByVal media As String) As Run
+    ''' <summary>RunAfterOSCheck with a Person who answers what the run shows, with the folder entries given.</summary>
+    Public Function RunAnswered(ByVal media As String, ParamArray folderEntries() As String) As Run
+        Using person As New Person(folderEntries)
+            Dim result As Run = RunAfterOSCheck(media)
+            result.Messages = person.Messages.ToList()
+            Return result
+        End Using
+    End Function
+
+    ''' <summary>RunAnswered for a run that must end with code 0 and show nothing. Gives what iTERANSituation gave.</summary>
+    Public Function RunCleanly(ByVal media As String, ParamArray folderEntries() As String) As Integer
+        Dim result As Run = RunAnswered(media, folderEntries)
+        Assert.Equal(0, result.Code)
+        Assert.Empty(result.Messages)
+        Return result.Situation
+    End Function
+
+    Private Function RunAfterOSCheck(ByVal media As String) As Run
         Common.AppPath = media
         Common.DirSep = CStr(Path.DirectorySeparatorChar)
         Common.OSID = 10

@@ -29,23 +29,16 @@ Public Class ResumeTests
     <Fact>
     Public Sub UpgradeStoppedInTheSettingsMergeGoesOnFromThere()
         InterruptInSettingsMerge(True)
-        Using person As New Person
-            Dim run As MainSteps.Run = MainSteps.RunAfterOSCheck(machine.Media)
-            Assert.Equal(-1, run.Situation)
-            Assert.Equal(0, run.Code)
-            Assert.Empty(person.Messages)
-        End Using
+        Assert.Equal(-1, MainSteps.RunCleanly(machine.Media))
         JobTests.AssertUpgraded(machine)
     End Sub
 
     <Fact>
     Public Sub ResumeStopsAndKeepsTheStatusWhenTheNewVersionIsNotInstalled()
         InterruptInSettingsMerge(False)
-        Using person As New Person
-            Dim run As MainSteps.Run = MainSteps.RunAfterOSCheck(machine.Media)
-            Assert.Equal(99, run.Code)
-            Assert.Contains("iTERAN／AEがインストールされていません", person.Messages.Single())
-        End Using
+        Dim run As MainSteps.Run = MainSteps.RunAnswered(machine.Media)
+        Assert.Equal(99, run.Code)
+        Assert.Contains("iTERAN／AEがインストールされていません", run.Messages.Single())
         Assert.True(Common.ErrorFlag)
         Assert.Single(Machine.StatusFiles())
     End Sub
@@ -57,7 +50,7 @@ Public Class ResumeTests
         Common.statusID = 15
         ugWork.WriteStatus("アップグレード完了")
         Machine.Restart()
-        Assert.Equal(-1, MainSteps.RunAfterOSCheck(machine.Media).Situation)
+        Assert.Equal(-1, MainSteps.RunCleanly(machine.Media))
         Assert.Empty(Machine.StatusFiles())
 
         Machine.Restart()

@@ -29,11 +29,7 @@ Public Class RuleTests
         Machine.WriteTable(Path.Combine(oldFolder, "conf", "ITTMR.xml"), "ITTMR", {"SR", "TIME", "SYA_CD", "TRI_CD", "FIL_ID"},
                            {"1", "0930", "S01", "T01", "F01"}, {"0", "1200", "S02", "T02", "F02"})
         Machine.WriteVersion(Path.Combine(machine.Media, "verup"), "7.1.0")
-        Using person As New Person
-            Dim run As MainSteps.Run = MainSteps.RunAfterOSCheck(machine.Media)
-            Assert.Equal(0, run.Code)
-            Assert.Empty(person.Messages)
-        End Using
+        Assert.Equal(0, MainSteps.RunCleanly(machine.Media))
         Dim conf As String = Path.Combine(installed, "conf")
         Assert.False(File.Exists(Path.Combine(conf, "ITTMR.xml")))
         Assert.DoesNotContain("iTERAN", machine.Products())
@@ -97,12 +93,10 @@ Public Class RuleTests
     Public Sub InstallStopsWith50WhenTheNetInstallerIsMissing()
         File.Delete(Path.Combine(machine.Media, "NDP46-KB3045560-Web.exe"))
         machine.SetValues(Machine.ITERAN_KEY, "INSTALL_DIR", "")
-        Using person As New Person
-            Dim run As MainSteps.Run = MainSteps.RunAfterOSCheck(machine.Media)
-            Assert.Equal(1, run.Situation)
-            Assert.Equal(50, run.Code)
-            Assert.Contains(".NET Framework 4.6がインストールされていなかった", person.Messages.Single())
-        End Using
+        Dim run As MainSteps.Run = MainSteps.RunAnswered(machine.Media)
+        Assert.Equal(1, run.Situation)
+        Assert.Equal(50, run.Code)
+        Assert.Contains(".NET Framework 4.6がインストールされていなかった", run.Messages.Single())
         Assert.True(Common.ErrorFlag)
         Assert.Empty(machine.Products())
     End Sub

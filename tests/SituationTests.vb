@@ -10,12 +10,10 @@ Public Class SituationTests
 
     ''' <summary>Runs to a stop, with the folder dialog answered by the entries given, and returns the messages shown.</summary>
     Private Function RunToStop(ParamArray folderEntries() As String) As List(Of String)
-        Using person As New Person(folderEntries)
-            Dim run As MainSteps.Run = MainSteps.RunAfterOSCheck(machine.Media)
-            Assert.Equal(9, run.Situation)
-            Assert.Equal(1, run.Code)
-            Return person.Messages.ToList()
-        End Using
+        Dim run As MainSteps.Run = MainSteps.RunAnswered(machine.Media, folderEntries)
+        Assert.Equal(9, run.Situation)
+        Assert.Equal(1, run.Code)
+        Return run.Messages
     End Function
 
     <Fact>
@@ -60,12 +58,7 @@ Public Class SituationTests
     Public Sub FolderChosenInTheDialogBecomesTheInstallAndTheUpgradeGoesOn()
         Dim folder As String = JobTests.Install5(machine)
         machine.SetValues(Machine.ITERAN_KEY, "INSTALL_DIR", "")
-        Using person As New Person(folder)
-            Dim run As MainSteps.Run = MainSteps.RunAfterOSCheck(machine.Media)
-            Assert.Equal(0, run.Situation)
-            Assert.Equal(0, run.Code)
-            Assert.Empty(person.Messages)
-        End Using
+        Assert.Equal(0, MainSteps.RunCleanly(machine.Media, folder))
         Assert.Equal(folder, Common.InstallDir(0))
         Assert.False(Directory.Exists(folder))
         JobTests.AssertUpgraded(machine)
