@@ -8,6 +8,7 @@ Public Class ProgressDialogTests
         Common._JOB_COUNT = 0
         Dim dialog As ProgressDialog = MainSteps.OpenDialog()
         Dim list As ListView = MainSteps.FormOf(dialog).ListView1
+        Assert.Equal(4, list.SmallImageList.Images.Count)
         Assert.Equal(4, list.Items.Count)
         Assert.Equal(3, list.Items(0).ImageIndex)
         Assert.Equal(1, Common.jobCounter)
