@@ -24,7 +24,7 @@ Namespace System.Management
         Public Sub [Get]()
             Const key As String = "Win32_LogicalDisk.DeviceID="
             If Not objectPath.StartsWith(key) Then
-                Throw New ManagementException("Not found: " & objectPath)
+                Throw New ArgumentException("Not found: " & objectPath)
             End If
             Dim deviceId As String = objectPath.Substring(key.Length).Trim(""""c)
             Dim fullPath As String = Path.GetFullPath(deviceId).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
@@ -37,7 +37,7 @@ Namespace System.Management
                 End If
             Next
             If holder Is Nothing Then
-                Throw New ManagementException("Not found: " & objectPath)
+                Throw New ArgumentException("Not found: " & objectPath)
             End If
             propertyValues.SetValue("FreeSpace", CULng(holder.TotalFreeSpace))
         End Sub
@@ -69,14 +69,6 @@ Namespace System.Management
                 Return propertyValue
             End Get
         End Property
-    End Class
-
-    Public Class ManagementException
-        Inherits Exception
-
-        Public Sub New(ByVal message As String)
-            MyBase.New(message)
-        End Sub
     End Class
 
 End Namespace
