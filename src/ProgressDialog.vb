@@ -240,6 +240,8 @@ Public Class ProgressDialog
             Me.form.ShowDialog()
 
             Me.form.Dispose()
+        Catch ex As System.Threading.ThreadAbortException
+            ' Mono aborts this background thread at process end; the abort ends it quietly here.
         Catch ex As Exception
             Throw New Exception(ex.Message.ToString & vbCrLf & ex.StackTrace.ToString)
         End Try
