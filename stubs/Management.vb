@@ -28,12 +28,14 @@ Namespace System.Management
             End If
             Dim deviceId As String = objectPath.Substring(key.Length).Trim(""""c)
             Dim fullPath As String = Path.GetFullPath(deviceId).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+            ' The file system mounted deepest on the path holds it.
             Dim holder As DriveInfo = Nothing
+            Dim holderRoot As String = String.Empty
             For Each drive As DriveInfo In DriveInfo.GetDrives()
                 Dim root As String = drive.RootDirectory.FullName.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
-                If fullPath.StartsWith(root, StringComparison.OrdinalIgnoreCase) AndAlso _
-                   (holder Is Nothing OrElse root.Length > holder.RootDirectory.FullName.TrimEnd(Path.DirectorySeparatorChar).Length + 1) Then
+                If fullPath.StartsWith(root, StringComparison.OrdinalIgnoreCase) AndAlso root.Length > holderRoot.Length Then
                     holder = drive
+                    holderRoot = root
                 End If
             Next
             If holder Is Nothing Then
