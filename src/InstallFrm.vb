@@ -31,8 +31,9 @@ Public Class InstallFrm
     Public Function runInstall() As Integer
 
         ' Return codes are 71 when there is no network, 50 when the .NET installer file is
-        ' missing, 51 when the certificate import fails and 99 when the upgrade fails. Crystal
-        ' Reports and application install failures return the installer's own code.
+        ' missing, 51 when the certificate import fails and 99 when the .NET install or the
+        ' upgrade fails. Crystal Reports and application install failures return the installer's
+        ' own code.
         Try
 
             'インストールの状態確認
@@ -84,7 +85,7 @@ Public Class InstallFrm
                         frm.ImageError() = Common.jobCounter - 1
                         Common.ErrorFlag = True        'インストール終了のフラグ、失敗する
                         MyEndFlg = True                'インストール終了のフラグ、成功
-                        Return ReturnCode
+                        Return 99
                     End If
 
                     ugWork.WriteLog(".NET Framework 4.6 インストール完了", False)

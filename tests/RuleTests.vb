@@ -101,4 +101,16 @@ Public Class RuleTests
         Assert.Empty(machine.Products())
     End Sub
 
+    <Fact>
+    Public Sub InstallStopsWith99WhenTheNetInstallerLeavesTheFrameworkMissing()
+        Dim installer As String = Path.Combine(machine.Media, "NDP46-KB3045560-Web.exe")
+        File.WriteAllText(installer, "#!/bin/sh" & vbLf)
+        Process.Start("chmod", "+x """ & installer & """").WaitForExit()
+        machine.SetValues(Machine.ITERAN_KEY, "INSTALL_DIR", "")
+        Dim run As MainSteps.Run = MainSteps.RunAnswered(machine.Media)
+        Assert.Equal(99, run.Code)
+        Assert.Contains(".NET Framework 4.6をインストールしたため", run.Messages.Single())
+        Assert.Empty(machine.Products())
+    End Sub
+
 End Class
