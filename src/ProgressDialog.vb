@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Runs frmMain on its own STA thread so the dialog keeps repainting while the caller works.
-''' Setters store the value and, once the form exists, pass it to that thread with a blocking
-''' Invoke.
+''' Setters store the value and, once the form exists and until Close, pass it to that thread
+''' with a blocking Invoke.
 ''' </summary>
 Public Class ProgressDialog
     Implements IDisposable
@@ -9,6 +9,7 @@ Public Class ProgressDialog
     Private form As frmMain = Nothing
     Private startEvent As System.Threading.ManualResetEvent
     Private closing As Boolean = False
+    Private startError As Exception
 
     Private ownerForm As System.Windows.Forms.Form
     Private thread As System.Threading.Thread
@@ -31,8 +32,8 @@ Public Class ProgressDialog
             Me._minimum = Value
             ' Before the form exists only the field is kept. Run copies Minimum, Maximum and Value
             ' into the bar, but not message, title or list changes.
-            If Me.form Is Nothing Then
-                'Form has not been created yet, so don't Invoke anything
+            If Me.form Is Nothing OrElse Me.closing Then
+                'Form has not been created yet, or is closed, so don't Invoke anything
             Else
                 ' Invoke needs the window handle, and Show blocks until the form is activated. Set
                 ' properties from other threads only before Show starts or after it returns.
@@ -49,8 +50,8 @@ Public Class ProgressDialog
 
         Set(ByVal Value As Integer)
             Me._maximum = Value
-            If Me.form Is Nothing Then
-                'Form has not been created yet, so don't Invoke anything
+            If Me.form Is Nothing OrElse Me.closing Then
+                'Form has not been created yet, or is closed, so don't Invoke anything
             Else
                 Me.form.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.SetProgressMaximun))
             End If
@@ -68,8 +69,8 @@ Public Class ProgressDialog
 
         Set(ByVal Value As Integer)
             Me._value = Value
-            If Me.form Is Nothing Then
-                'Form has not been created yet, so don't Invoke anything
+            If Me.form Is Nothing OrElse Me.closing Then
+                'Form has not been created yet, or is closed, so don't Invoke anything
             Else
                 ' The assigned number is not what the bar shows. For example, with
                 ' Common.jobCounter at 2, any assignment moves the counter to 3 and the bar shows
@@ -89,8 +90,8 @@ Public Class ProgressDialog
 
         Set(ByVal Value As String)
             Me._message = Value
-            If Me.form Is Nothing Then
-                'Form has not been created yet,so don't Invoke anything.
+            If Me.form Is Nothing OrElse Me.closing Then
+                'Form has not been created yet or is closed,so don't Invoke anything.
             Else
                 Me.form.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.SetMessage))
             End If
@@ -107,8 +108,8 @@ Public Class ProgressDialog
 
         Set(ByVal Value As String)
             Me._viewItem = Value
-            If Me.form Is Nothing Then
-                'Form has not been created yet,so don't Invoke anything.
+            If Me.form Is Nothing OrElse Me.closing Then
+                'Form has not been created yet or is closed,so don't Invoke anything.
             Else
                 Me.form.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.SetListView))
             End If
@@ -128,8 +129,8 @@ Public Class ProgressDialog
             ' ImageNow, ImageOK and ImageError share one index field. Each must name an existing
             ' zero-based ListView row, and each sets that row's icon to 0, 1 or 2 respectively.
             Me._viewIndex = Value
-            If Me.form Is Nothing Then
-                'Form has not been created yet,so don't Invoke anything.
+            If Me.form Is Nothing OrElse Me.closing Then
+                'Form has not been created yet or is closed,so don't Invoke anything.
             Else
                 Me.form.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.SetListViewImageNow))
             End If
@@ -147,8 +148,8 @@ Public Class ProgressDialog
 
         Set(ByVal Value As Integer)
             Me._viewIndex = Value
-            If Me.form Is Nothing Then
-                'Form has not been created yet,so don't Invoke anything.
+            If Me.form Is Nothing OrElse Me.closing Then
+                'Form has not been created yet or is closed,so don't Invoke anything.
             Else
                 Me.form.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.SetListViewImageOK))
             End If
@@ -166,8 +167,8 @@ Public Class ProgressDialog
 
         Set(ByVal Value As Integer)
             Me._viewIndex = Value
-            If Me.form Is Nothing Then
-                'Form has not been created yet,so don't Invoke anything.
+            If Me.form Is Nothing OrElse Me.closing Then
+                'Form has not been created yet or is closed,so don't Invoke anything.
             Else
                 Me.form.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.SetListViewImageError))
             End If
@@ -184,8 +185,8 @@ Public Class ProgressDialog
 
         Set(ByVal Value As String)
             Me._title = Value
-            If Me.form Is Nothing Then
-                'Form has not been created yet,so don't Invoke anything.
+            If Me.form Is Nothing OrElse Me.closing Then
+                'Form has not been created yet or is closed,so don't Invoke anything.
             Else
                 Me.form.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.SetWindowTitle))
             End If
@@ -204,8 +205,9 @@ Public Class ProgressDialog
             Me.thread.Start()
 
             ' Returns only after form_Activated signals that the dialog is up and can take Invoke
-            ' calls.
+            ' calls, or after Run has failed to put it up.
             Me.startEvent.WaitOne()
+            If Me.startError IsNot Nothing Then Throw Me.startError
         Catch ex As Exception
             ' Callers get a plain Exception carrying the original message and stack trace. The
             ' original exception type is lost.
@@ -243,7 +245,10 @@ Public Class ProgressDialog
         Catch ex As System.Threading.ThreadAbortException
             ' Mono aborts this background thread at process end; the abort ends it quietly here.
         Catch ex As Exception
-            Throw New Exception(ex.Message.ToString & vbCrLf & ex.StackTrace.ToString)
+            ' Until the dialog is up, Show waits for it and throws this error to its caller.
+            Me.startError = New Exception(ex.Message.ToString & vbCrLf & ex.StackTrace.ToString)
+            If Me.startEvent.WaitOne(0) Then Throw Me.startError
+            Me.startEvent.Set()
         End Try
 
     End Sub
@@ -255,6 +260,8 @@ Public Class ProgressDialog
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' Before Show there is no form, and after Close, Run disposes it itself.
+        If Me.form Is Nothing OrElse Me.closing Then Return
         Me.form.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.form.Dispose))
     End Sub
 

@@ -25,6 +25,16 @@ Public Class ProgressDialogTests
         Dim form As frmMain = MainSteps.FormOf(dialog)
         dialog.Close()
         Assert.True(Threading.SpinWait.SpinUntil(Function() form.IsDisposed, 5000))
+        dialog.Message = String.Empty
+        dialog.Dispose()
+        Call New ProgressDialog().Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub FailedStartIsThrownToShow()
+        Dim dialog As New ProgressDialog
+        dialog.Value = dialog.Maximum + 1
+        Assert.Throws(Of Exception)(AddressOf dialog.ShowProgress)
     End Sub
 
 End Class
