@@ -1642,6 +1642,15 @@ Public Class ClsUpGrade
             ' merged result then replaces the destination file.
             margedDs.Merge(sourceDs, True, MissingSchemaAction.AddWithKey)
             margedDs.Merge(destDs, True, MissingSchemaAction.AddWithKey)
+            ' Tables read from XML have no key, so Merge appends every row: a row that both files
+            ' hold is kept once.
+            For Each table As DataTable In margedDs.Tables
+                Dim entries As New ArrayList
+                For Each row As DataRow In table.Select()
+                    Dim entry As String = String.Join(vbTab, row.ItemArray)
+                    If entries.Contains(entry) Then row.Delete() Else entries.Add(entry)
+                Next
+            Next
             margedDs.AcceptChanges()
             margedDs.WriteXml(destFilePath)
             sourceDs = Nothing
