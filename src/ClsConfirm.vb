@@ -214,12 +214,13 @@ Public Class ClsConfirm
             End If
 
             ' The Program Files folder fills slot 0 when the registry gave nothing. Otherwise it
-            ' fills slot 1 as the second install. The dialog is shown only when that folder fails
-            ' SelectDirCheck.
+            ' fills slot 1 as the second install, unless it is the folder the registry gave. The
+            ' dialog is shown when that folder fails SelectDirCheck or is the registry's.
             If InstallDir(0) = String.Empty OrElse iTERANCount = 2 Then
 
                 Dim programFilesPass As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), "iTERAN")
-                If Directory.Exists(programFilesPass) AndAlso SelectDirCheck(programFilesPass) Then
+                If Directory.Exists(programFilesPass) AndAlso SelectDirCheck(programFilesPass) AndAlso _
+                   Not programFilesPass.Equals(InstallDir(0).TrimEnd(Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase) Then
                     If InstallDir(0) = String.Empty Then
                         InstallDir(0) = programFilesPass
                     Else

@@ -64,16 +64,27 @@ Public Class SituationTests
         JobTests.AssertUpgraded(machine)
     End Sub
 
+    ''' <summary>
+    ''' The registry names the Program Files folder, which this host gives as "", so its iTERAN
+    ''' folder is "iTERAN" in the working folder.
+    ''' </summary>
     <Fact>
-    Public Sub SecondFolderMustNotBeTheOneAlreadyFound()
-        machine.Install("iTERAN", "4.5.0", folder4)
-        machine.Install("iTERAN／AE", "5.2.0", folder5)
-        Dim ugWork As New ClsUpGrade
-        ugWork.initUpGrade()
-        Using person As New Person(folder5, folder4)
-            Assert.Equal(0, New ClsConfirm().iTERANSituation(ugWork))
-            Assert.StartsWith("入力されたフォルダはバージョン5のインストールフォルダです", person.Messages.Single())
-        End Using
+    Public Sub SecondFolderIsAskedForAndMustNotBeTheOneAlreadyFound()
+        Dim workingFolder As String = Environment.CurrentDirectory
+        Directory.CreateDirectory(machine.ProgramFiles)
+        Environment.CurrentDirectory = machine.ProgramFiles
+        Try
+            machine.Install("iTERAN", "4.5.0", folder4)
+            machine.Install("iTERAN／AE", "5.2.0", "iTERAN")
+            Dim ugWork As New ClsUpGrade
+            ugWork.initUpGrade()
+            Using person As New Person("iTERAN", folder4)
+                Assert.Equal(0, New ClsConfirm().iTERANSituation(ugWork))
+                Assert.StartsWith("入力されたフォルダはバージョン5のインストールフォルダです", person.Messages.Single())
+            End Using
+        Finally
+            Environment.CurrentDirectory = workingFolder
+        End Try
         Assert.Equal(folder4, Common.InstallDir(1))
         Assert.Equal({5, 4}, Common.valVersion)
     End Sub
