@@ -102,11 +102,10 @@ Public Class frmInstallDir
                 If Common.InstallDir(0) = String.Empty Then
                     Common.InstallDir(0) = auPath
                 Else
-                    ' Slot 0 is compared with its last character removed, the same way the load
-                    ' handler shows it, because the text box path carries no trailing character. A
-                    ' match means the user picked the installation already found, and the dialog
-                    ' stays open for another choice.
-                    If Mid(Common.InstallDir(0), 1, Len(Common.InstallDir(0)) - 1) = auPath Then
+                    ' Slot 0 and the entry are compared without a trailing separator and regardless
+                    ' of case, as Windows names folders. A match means the user picked the
+                    ' installation already found, and the dialog stays open for another choice.
+                    If auPath.TrimEnd(Path.DirectorySeparatorChar).Equals(Common.InstallDir(0).TrimEnd(Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase) Then
                         MsgBox("入力されたフォルダはバージョン5のインストールフォルダです" & vbCrLf _
                                & "バージョン5より古いバージョンのインストールフォルダを選択してください" _
                                , MsgBoxStyle.Exclamation, "フォルダ入力エラー")
