@@ -349,7 +349,7 @@ Public Class ClsUpGrade
                         deleteDir = strDirName
                     End If
                 End If
-                maxDate = chkDate
+                If deleteDir = strDirName Then maxDate = chkDate
             Next
             ' Recursive Directory.Delete fails on read-only files, so the attributes are cleared
             ' first.
@@ -895,6 +895,9 @@ Public Class ClsUpGrade
                     Next
                     ds.AcceptChanges()
                     ds.WriteXml(schedulerNewFile)
+                ElseIf Common.newFileFlag = True Then
+                    ' Only the placeholder of the file this run created is left, so the file goes.
+                    File.Delete(schedulerNewFile)
                 End If
             End If
             ds = Nothing
@@ -1879,7 +1882,7 @@ Public Class ClsUpGrade
                 WriteLog("[" & dir & "]" & "から" & "[" & Path.Combine(destDirPath, nextDirName) & "]" & "へコピー開始")
                 ' Subfolders are copied with the overwrite-and-backup routine, not the add-only
                 ' rule used above.
-                CopyDirectoryForVersionUp(dir, Path.Combine(destDirPath, nextDirName), backupDir, False)
+                CopyDirectoryForVersionUp(dir, Path.Combine(destDirPath, nextDirName), Path.Combine(backupDir, nextDirName), False)
                 WriteLog("[" & dir & "]" & "から" & "[" & Path.Combine(destDirPath, nextDirName) & "]" & "へコピー完了")
             Next
         Catch ex As Exception
