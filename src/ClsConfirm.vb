@@ -102,6 +102,7 @@ Public Class ClsConfirm
             ' A missing Install or SP value converts from Nothing to 0. A missing Install
             ' therefore means not installed, and a missing SP means service pack 0.
             SPVal = CType(regKey.GetValue(SPValueName), Integer)
+            regKey.Close()
 
             'Install値が0ならインストールされていない
             If InstVal = 0 Then
@@ -172,7 +173,9 @@ Public Class ClsConfirm
                         itCount = itCount + 1
                     End If
                 End If
+                targetSubKey.Close()
             Next keyName
+            targetKey.Close()
 
             Return itCount
 
@@ -274,10 +277,11 @@ Public Class ClsConfirm
                 Dim verupPath As String = System.IO.Path.Combine(AppPath, "verup")
                 Dim iTERANVerup As String = GetVersion(InstallDir(0))
                 Dim verupVerup As String = GetVersion(verupPath)
-                ' This compares the two version strings as text, character by character. For
-                ' example, "7.10" is less than "7.9" because '1' sorts before '9'. Equal versions
-                ' do not abort.
-                If iTERANVerup > verupVerup Then
+                ' Versions made of numbers are compared part by part, so "7.10" is newer than
+                ' "7.9". Any other text is compared as text. Equal versions do not abort.
+                Dim installedVersion As Version = Nothing
+                Dim bundledVersion As Version = Nothing
+                If If(Version.TryParse(iTERANVerup, installedVersion) AndAlso Version.TryParse(verupVerup, bundledVersion), installedVersion > bundledVersion, iTERANVerup > verupVerup) Then
                     MsgBox("既に最新のiTERANがインストールされています" & vbCrLf & "アップグレードを中止します", MsgBoxStyle.Exclamation, "インストールバージョン確認")
                     ugWork.WriteLog("最新のiTERANインストール済み：バージョン[" & iTERANVerup & "]", False)
                     Return 9
@@ -868,6 +872,7 @@ Public Class ClsConfirm
                 ugWork.WriteLog(".NET Framework インストールReleaseバージョン：" & dotNetFW4_ReleaseVer, False)
                 ugWork.WriteLog(".NET Framework 必要Releaseバージョン：" & dotNetFW4_ReleaseVerCheck, False)
                 If dotNetFW4_ReleaseVer < dotNetFW4_ReleaseVerCheck Then
+                    dotNetFW4Key.Close()
                     ugWork.WriteLog(".NET Framework 4.6インストール必要", False)
                     Return False
                 Else

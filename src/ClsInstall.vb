@@ -186,6 +186,7 @@ Public Class ClsInstall
                     ProcOBJ.Start()
                     ProcOBJ.WaitForExit()
                     strResult = ProcOBJ.ExitCode
+                    ProcOBJ.Close()
 
                     ' The first nonzero exit code stops the loop, so later installations and their
                     ' folders are left in place.
@@ -282,11 +283,14 @@ Public Class ClsInstall
                 If strDisplayName IsNot Nothing Then
                     If strDisplayName = strValue Then
                         strUnString = regSubSub.GetValue("UninstallString").ToString()
+                        regSubSub.Close()
                         Exit For
                     End If
                 End If
+                regSubSub.Close()
 
             Next
+            regTtl.Close()
 
             Return strUnString
 
