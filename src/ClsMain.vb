@@ -66,7 +66,7 @@ Public Class ClsMain
             Else
                 ' ステータスファイルが存在する場合は、中断位置を確認し再開処理を行う
                 If clsconfirm.ReRunConfirm(ugWork) = False Then
-                    frmPrg.MessegeBoxShow("アップグレード再開確認エラー" & vbCrLf & _
+                    frmPrg.MessageBoxShow("アップグレード再開確認エラー" & vbCrLf & _
                                           clsconfirm.ErrMsg, _
                                           "アップグレード再開確認エラー", _
                                           MsgBoxStyle.Exclamation)
@@ -149,7 +149,7 @@ Public Class ClsMain
                     ' anything is copied or removed.
                     If Not clsconfirm.DiskFreeSpaceSize(ugWork) Then
                         ugWork.WriteLog("ディスクの空き容量不足のためアップグレード中止", False)
-                        frmPrg.MessegeBoxShow(clsconfirm.ErrMsg, "ディスクの空き容量不足", MsgBoxStyle.Exclamation)
+                        frmPrg.MessageBoxShow(clsconfirm.ErrMsg, "ディスクの空き容量不足", MsgBoxStyle.Exclamation)
                         ErrorFlag = True
                         Return False
                     End If
@@ -160,7 +160,7 @@ Public Class ClsMain
                     ' Progress rows are indexed from zero, so the current row is jobCounter - 1.
                     frmPrg.ImageNow = jobCounter - 1
                     If ugWork.BackupiTERAN() = False Then
-                        frmPrg.MessegeBoxShow("旧iTERANのバックアップ中にエラーが発生しました", _
+                        frmPrg.MessageBoxShow("旧iTERANのバックアップ中にエラーが発生しました", _
                                                frmPrg.Message, MsgBoxStyle.Exclamation)
                         ErrorFlag = True
                         Return False
@@ -174,7 +174,7 @@ Public Class ClsMain
             frmPrg.ImageNow = jobCounter - 1
             ' Reached both from a fresh start and from a resume at status 1 to 7.
             If clsIrAppInstall.UnInstall_iTERAN() = False Then
-                frmPrg.MessegeBoxShow("旧iTERANのアンインストール中にエラーが発生しました", _
+                frmPrg.MessageBoxShow("旧iTERANのアンインストール中にエラーが発生しました", _
                                        frmPrg.Message, MsgBoxStyle.Exclamation)
                 ErrorFlag = True
                 Return False
@@ -192,7 +192,7 @@ InstallNewiTERAN:
             ' Any nonzero installer exit code stops the upgrade here, including 9000 for a missing
             ' .msi.
             If iret <> 0 Then
-                frmPrg.MessegeBoxShow("新iTERAN／AE のインストールできませんでした[" & iret & "]", _
+                frmPrg.MessageBoxShow("新iTERAN／AE のインストールできませんでした[" & iret & "]", _
                                         "新iTERAN／AE インストールエラー", MsgBoxStyle.Exclamation)
                 ugWork.WriteLog("新iTERAN／AE インストールエラー" & vbCrLf & "エラーコード：" & iret, True)
                 ErrorFlag = True
@@ -211,7 +211,7 @@ MergeSettingFile:
             ugWork.WriteStatus("設定ファイルマージ処理開始")
             ugWork.WriteLog("設定ファイルマージ処理開始", False)
             If ugWork.SettingInfoShift() = False Then
-                frmPrg.MessegeBoxShow("設定ファイルマージ処理中にエラーが発生しました", _
+                frmPrg.MessageBoxShow("設定ファイルマージ処理中にエラーが発生しました", _
                                        frmPrg.Message, MsgBoxStyle.Exclamation)
                 ErrorFlag = True
                 Return False
@@ -220,7 +220,7 @@ MergeSettingFile:
             ugWork.WriteLog("設定ファイルマージ処理終了", False)
             ' A broken scheduler file only produces a warning; the upgrade continues.
             If SchedulerErrFlag = True Then
-                frmPrg.MessegeBoxShow("スケジューラの設定ファイルが壊れていたため、スケジューラの設定に失敗しました" & vbCrLf & _
+                frmPrg.MessageBoxShow("スケジューラの設定ファイルが壊れていたため、スケジューラの設定に失敗しました" & vbCrLf & _
                                            "アップグレード完了後、スケジューラの設定を見直してください", _
                                            frmPrg.Message, MsgBoxStyle.Exclamation)
             End If
@@ -234,7 +234,7 @@ MergeDatabase:
             ugWork.WriteStatus("データベースマージ処理開始")
             ugWork.WriteLog("データベースマージ処理開始", False)
             If ugWork.DatabaseShift() = False Then
-                frmPrg.MessegeBoxShow("データベースマージ処理中にエラーが発生しました", _
+                frmPrg.MessageBoxShow("データベースマージ処理中にエラーが発生しました", _
                                        frmPrg.Message, MsgBoxStyle.Exclamation)
                 ErrorFlag = True
                 Return False
@@ -253,7 +253,7 @@ UpdatePatternFile:
             iret = ugWork.PatternFileVersionUp()
             ' PatternFileVersionUp reports success as 0.
             If iret <> 0 Then
-                frmPrg.MessegeBoxShow("パターンファイル最新化処理中にエラーが発生しました", _
+                frmPrg.MessageBoxShow("パターンファイル最新化処理中にエラーが発生しました", _
                                        frmPrg.Message, MsgBoxStyle.Exclamation)
                 ErrorFlag = True
                 Return False
@@ -265,7 +265,7 @@ UpdatePatternFile:
 
             ugWork.WriteLog("通信設定確認処理開始", False)
             If clsconfirm.CommunicateSetting Then
-                frmPrg.MessegeBoxShow("全銀TCP通信設定は、環境によって全設定が移行されない場合があります" & vbCrLf & _
+                frmPrg.MessageBoxShow("全銀TCP通信設定は、環境によって全設定が移行されない場合があります" & vbCrLf & _
                                        "アップグレード完了後、接続先情報メンテナンス画面にて通信設定を確認してください", _
                                        "通信設定", MsgBoxStyle.Information)
             End If

@@ -67,7 +67,7 @@ Public Class InstallFrm
                         ugWork.WriteLog("ネットワークに接続されている", False)
                     Else
                         ugWork.WriteLog("ネットワークに接続されていない", False)
-                        Call frm.MessegeBoxShow(".NET Framework 4.6をインストールするためには、インターネット接続が必要です。" & vbCrLf & _
+                        Call frm.MessageBoxShow(".NET Framework 4.6をインストールするためには、インターネット接続が必要です。" & vbCrLf & _
                                                                     "インターネットに接続されていることを確認し、再度セットアップを実行してください。", _
                                                                     "インターネット接続確認", MsgBoxStyle.Exclamation)
                         ' Unlike the other failure exits, this one sets no error icon and no
@@ -93,7 +93,7 @@ Public Class InstallFrm
                 Else
                     ugWork.WriteLog(".NET Framework 4.6 インストーラが存在しない", False)
                     frm.ImageError() = Common.jobCounter - 1
-                    Call frm.MessegeBoxShow(".NET Framework 4.6がインストールされていなかったため、処理を中断しました" & vbCrLf & _
+                    Call frm.MessageBoxShow(".NET Framework 4.6がインストールされていなかったため、処理を中断しました" & vbCrLf & _
                                             ".NET Framework 4.6をインストールしてから再度実行してください", _
                                             ".NET Framework 4.6インストールエラー", MsgBoxStyle.Exclamation)
                     Common.ErrorFlag = True        'インストール終了のフラグ、失敗する
@@ -131,7 +131,7 @@ Public Class InstallFrm
                     ugWork.WriteLog("Crystal Reports Runtime インストールエラー" & vbCrLf & _
                                     "エラーコード：" & ReturnCode, True)
                     frm.ImageError() = Common.jobCounter - 1
-                    Call frm.MessegeBoxShow("Crystal Reports Runtime のインストールできませんでした。[" & _
+                    Call frm.MessageBoxShow("Crystal Reports Runtime のインストールできませんでした。[" & _
                                             CStr(ReturnCode) & "]", "Crystal Reports Runtime インストールエラー", MsgBoxStyle.Exclamation)
                     Common.ErrorFlag = True        'インストール終了のフラグ、失敗する
                     MyEndFlg = True                'インストール終了のフラグ、成功
@@ -159,7 +159,7 @@ Public Class InstallFrm
                 If ins.JX_Cert_Import() = False Then
                     ugWork.WriteLog("通信用中間証明書インポートエラー" & vbCrLf & _
                                     "エラーコード：" & ReturnCode, True)
-                    Call frm.MessegeBoxShow("通信用中間証明書のインポートできませんでした", _
+                    Call frm.MessageBoxShow("通信用中間証明書のインポートできませんでした", _
                                             "通信用中間証明書 インポートエラー", MsgBoxStyle.Exclamation)
                     frm.ImageError() = Common.jobCounter - 1
                     Common.ErrorFlag = True        'インストール終了のフラグ、失敗する
@@ -192,7 +192,7 @@ Public Class InstallFrm
                     ugWork.WriteLog("新iTERAN／AE インストールエラー" & vbCrLf & _
                                     "エラーコード：" & ReturnCode, True)
                     frm.ImageError() = Common.jobCounter - 1
-                    Call frm.MessegeBoxShow("新iTERAN／AE インストール中にエラーが発生しました。[" & _
+                    Call frm.MessageBoxShow("新iTERAN／AE インストール中にエラーが発生しました。[" & _
                                           CStr(ReturnCode) & "]", frm.Message, MsgBoxStyle.Exclamation)
                     Common.ErrorFlag = True        'インストール終了のフラグ、失敗する
                     MyEndFlg = True                'インストール終了のフラグ、成功

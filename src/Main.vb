@@ -204,7 +204,7 @@ Friend Module Main
                           'インターネットに接続していない
                           ugWork.WriteLog("ネットワークに接続されていない", False)
 
-                          frmPrg.MessegeBoxShow(".NET Framework 4.6をインストールするためには、インターネット接続が必要です。" & _
+                          frmPrg.MessageBoxShow(".NET Framework 4.6をインストールするためには、インターネット接続が必要です。" & _
                                                 vbCrLf & "インターネットに接続されていることを確認し、再度セットアップを実行してください。", _
                                                "インターネット接続確認", MsgBoxStyle.Exclamation)
 
@@ -243,7 +243,7 @@ Friend Module Main
                         ugWork.WriteLog(".NET Framework 4.6 インストーラが存在しない", False)
                         frmPrg.ImageError = jobCounter - 1
 
-                        frmPrg.MessegeBoxShow(".NET Framework 4.6がインストールされていなかったため、処理を中断しました" & _
+                        frmPrg.MessageBoxShow(".NET Framework 4.6がインストールされていなかったため、処理を中断しました" & _
                                                                    vbCrLf & ".NET Framework 4.6をインストールしてから再度実行してください", _
                                                                    ".NET Framework 4.6インストールエラー", MsgBoxStyle.Exclamation)
                         ErrorFlag = True

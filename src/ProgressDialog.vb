@@ -53,7 +53,7 @@ Public Class ProgressDialog
             If Me.form Is Nothing OrElse Me.closing Then
                 'Form has not been created yet, or is closed, so don't Invoke anything
             Else
-                Me.form.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.SetProgressMaximun))
+                Me.form.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf Me.SetProgressMaximum))
             End If
 
         End Set
@@ -314,7 +314,7 @@ Public Class ProgressDialog
         End If
     End Sub
 
-    Private Sub SetProgressMaximun()
+    Private Sub SetProgressMaximum()
         If Not Me.form Is Nothing And Me.form.IsDisposed = False Then
             Me.form.ProgressBar1.Maximum = Me._maximum
         End If
@@ -339,7 +339,7 @@ Public Class ProgressDialog
         Me.startEvent.Set()
     End Sub
 
-    Public Sub MessegeBoxShow(ByVal Msg As String, ByVal Title As String, ByVal icon As MsgBoxStyle)
+    Public Sub MessageBoxShow(ByVal Msg As String, ByVal Title As String, ByVal icon As MsgBoxStyle)
 
         Try
             ' SystemModal keeps the box above all windows, since no owner is given. The flags are
