@@ -42,14 +42,14 @@ Public Class ClsInstall
         'PARAメータ初期化
         Try
             'インストールアプリケーションのタイトル設定
-            INSTALLER(0, 0) = "Microsoft .NET Framework 3.5 SP1"
+            INSTALLER(0, 0) = df35
             'インストールアプリの設定
-            INSTALLER(0, 1) = """" & System.IO.Path.Combine(AppPath, "dotnetfx35.exe") & """"
+            INSTALLER(0, 1) = """" & System.IO.Path.Combine(AppPath, _DF_35_EXE) & """"
 
             'インストールアプリケーションのタイトル設定
-            INSTALLER(1, 0) = "Microsoft .NET Framework 3.5 Language Pack SP1"
+            INSTALLER(1, 0) = df35Ja
             'インストールアプリの設定
-            INSTALLER(1, 1) = """" & System.IO.Path.Combine(AppPath, "dotnetfx35langpack_x86ja.exe") & """"
+            INSTALLER(1, 1) = """" & System.IO.Path.Combine(AppPath, _DF_35_JA_EXE) & """"
 
             ugWork = paraUgWork
         Catch ex As Exception
@@ -266,9 +266,9 @@ Public Class ClsInstall
             ' Version 5 and later are registered under the name with a full-width slash. The
             ' comparison is exact, so that character must match.
             If version >= 5 Then
-                strValue = "iTERAN／AE"
+                strValue = iteranAE
             Else
-                strValue = "iTERAN"
+                strValue = iteran
             End If
             strSubkeys = regTtl.GetSubKeyNames
 
@@ -311,18 +311,18 @@ Public Class ClsInstall
     Public Function InstalliTERAN() As Integer
         Try
             Dim strCommand As String
-            Dim appName As String = "iTERAN／AE"
+            Dim appName As String = iteranAE
             Dim appResult As Integer
 
             'コマンドMSI取得
-            strCommand = """" & New Uri(System.IO.Path.Combine(AppPath, "iTERAN_AE_Setup.msi")).LocalPath & """"
+            strCommand = """" & New Uri(System.IO.Path.Combine(AppPath, _ITERAN_7x_MSI)).LocalPath & """"
 
             Dim clsconfirm As New ClsConfirm
 
             'インストール処理実行
             appResult = 0
 
-            appResult = Install_Application(strCommand, "/q", appName)
+            appResult = Install_Application(strCommand, COMM_ARGS, appName)
 
             ' The return value is the installer's exit code; this confirmation call does not
             ' change it.
@@ -356,7 +356,7 @@ Public Class ClsInstall
             Dim appResult As Integer = 0
 
             'コマンドパス
-            strCommand = """" & System.IO.Path.Combine(AppPath, "iteranInstallHelper.exe") & """"
+            strCommand = """" & System.IO.Path.Combine(AppPath, _INSTALL_HELPER_VC) & """"
             ' Installs through this helper's own executable. The language-pack flag only picks
             ' which of the two switches is passed.
             If appLangFlag Then
@@ -390,14 +390,14 @@ Public Class ClsInstall
             Dim strCommand As String
             Dim appResult As Integer
 
-            strCommand = """" & System.IO.Path.Combine(AppPath, "CRRedist2008_x86.msi") & """"
+            strCommand = """" & System.IO.Path.Combine(AppPath, _CRYSTAL_REPORTS_MSI) & """"
 
             Dim clsconfirm As New ClsConfirm
 
             appResult = 0
-            appResult = Install_Application(strCommand, "/q", "Crystal Reports Runtime")
+            appResult = Install_Application(strCommand, COMM_ARGS, CryRepoRuntime)
 
-            If Not clsconfirm.InstallApp("Crystal Reports Basic Runtime for Visual Studio 2008") Then
+            If Not clsconfirm.InstallApp(CryRepoRuntimeRegName) Then
                 Return 0
             End If
 
@@ -421,11 +421,11 @@ Public Class ClsInstall
 
             Dim strCommand As String
 
-            strCommand = """" & System.IO.Path.Combine(AppPath, "SetCACert.exe") & """"
+            strCommand = """" & System.IO.Path.Combine(AppPath, _SETCA_EXE) & """"
 
             Dim ProcOBJ As System.Diagnostics.Process
             ProcOBJ = System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo() With _
-                                {.CreateNoWindow = True, .FileName = strCommand.Replace("""", String.Empty), .Arguments = "/q", _
+                                {.CreateNoWindow = True, .FileName = strCommand.Replace("""", String.Empty), .Arguments = COMM_ARGS, _
                                  .WindowStyle = ProcessWindowStyle.Hidden})
 
             ProcOBJ.PriorityClass = System.Diagnostics.ProcessPriorityClass.Normal
@@ -437,7 +437,7 @@ Public Class ClsInstall
             Return True
 
         Catch ex As Exception
-            Throw New Exception("通信用中間証明書" & "インポートエラー: JX_Cert_Import" & vbCrLf & _
+            Throw New Exception(CA_CERT_APP & "インポートエラー: JX_Cert_Import" & vbCrLf & _
                                 ex.Message.ToString & vbCrLf & _
                                 ex.StackTrace.ToString)
 
@@ -457,16 +457,16 @@ Public Class ClsInstall
             Dim clsconfirm As New ClsConfirm
 
             'コマンドパス
-            strCommand = """" & System.IO.Path.Combine(AppPath, "mdac_typ.exe") & """"
+            strCommand = """" & System.IO.Path.Combine(AppPath, _MDAC_EXE) & """"
 
-            appResult = Install_Application(strCommand, "/q", "MDAC 2.6")
+            appResult = Install_Application(strCommand, COMM_ARGS, MDAC_APP)
 
             clsconfirm.MDACInstall()
 
             Return CInt(appResult)
 
         Catch ex As Exception
-            Throw New Exception("MDAC 2.6" & _
+            Throw New Exception(MDAC_APP & _
                                 "インストールエラー: MDAC_Install" & vbCrLf & _
                                 ex.Message.ToString & vbCrLf & _
                                 ex.StackTrace.ToString)
@@ -480,7 +480,7 @@ Public Class ClsInstall
     Public Function Framework4Install() As Boolean
         Dim f4Work As String
         Try
-            f4Work = System.IO.Path.Combine(AppPath, "NDP46-KB3045560-Web.exe")
+            f4Work = System.IO.Path.Combine(AppPath, _DF_46_EXE)
             Dim clsconfirm As New ClsConfirm
             ' Shell with Wait True blocks until the installer exits, and /norestart leaves any
             ' reboot to the user.

@@ -61,7 +61,7 @@ Public Class InstallFrm
                 ugWork.WriteLog(".NET Framework 4.6 インストール確認終了", False)
 
                 'インストーラがある場合，インストール
-                If File.Exists(Path.Combine(Common.AppPath, "NDP46-KB3045560-Web.exe")) Then
+                If File.Exists(Path.Combine(Common.AppPath, Common._DF_46_EXE)) Then
                     'インターネットに接続確認
                     If NetworkInterface.GetIsNetworkAvailable() = True Then
                         ugWork.WriteLog("ネットワークに接続されている", False)
@@ -118,7 +118,7 @@ Public Class InstallFrm
             Threading.Thread.Sleep(500)
 
             ugWork.WriteLog("Crystal Reports Runtime インストール確認開始", False)
-            If cfm.InstallApp("Crystal Reports Basic Runtime for Visual Studio 2008") = False Then
+            If cfm.InstallApp(Common.CryRepoRuntimeRegName) = False Then
                 ugWork.WriteLog("Crystal Reports Runtime インストール確認終了", False)
 
                 frm.Message = "Crystal Reports Runtime インストール中"

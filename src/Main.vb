@@ -194,7 +194,7 @@ Friend Module Main
                       ugWork.WriteLog(".NET Framework 4.6 インストール確認終了", False)
 
                       '.NET Framework 4.6のインストーラ存在チェック
-                      If System.IO.File.Exists(System.IO.Path.Combine(AppPath, "NDP46-KB3045560-Web.exe")) = True Then
+                      If System.IO.File.Exists(System.IO.Path.Combine(AppPath, _DF_46_EXE)) = True Then
 
                         'インターネット接続確認
                         If System.Net.NetworkInformation.NetworkInterface.GetIsNetworkAvailable() = True Then
@@ -369,32 +369,32 @@ Friend Module Main
     Private Sub SetProgressForm()
         Try
             '.netFramework4インストール
-            frmPrg.ViewItem = "Microsoft .NET Framework 4.6"
+            frmPrg.ViewItem = TITLE_DF46
             ' Each ViewItem adds a row, and _JOB_COUNT must grow by the same amount to keep
             ' Maximum matching the rows.
             _JOB_COUNT += 1
             'Crystal Reportランタイム
-            frmPrg.ViewItem = "Crystal Reports Runtime"
+            frmPrg.ViewItem = TITLE_CRYREPO_RUNTIME
             _JOB_COUNT += 1
             '中間証明書インストール（XP,VISTAのみ）
             If OSID >= 2 Then
-                frmPrg.ViewItem = "通信用中間証明書"
+                frmPrg.ViewItem = TITLE_CA_CERT
                 _JOB_COUNT += 1
             End If
             'インストールモード
             If installMode = 1 Then
-                frmPrg.ViewItem = "旧iTERANバックアップ"
-                frmPrg.ViewItem = "旧iTERANアンインストール"
-                frmPrg.ViewItem = "新iTERANインストール"
-                frmPrg.ViewItem = "設定ファイルマージ"
-                frmPrg.ViewItem = "DBデータマージ"
-                frmPrg.ViewItem = "パターンファイル最新化"
+                frmPrg.ViewItem = TITLE_iTERAN_BK
+                frmPrg.ViewItem = TITLE_iTERAN_UNINSTALL
+                frmPrg.ViewItem = TITLE_NEW_iTERAN_INSTALL
+                frmPrg.ViewItem = TITLE_SETTING_FILE
+                frmPrg.ViewItem = TITLE_DB_MERGE
+                frmPrg.ViewItem = TITLE_PAT_FILE_NEW
                 frmPrg.WindowTitle = "iTERAN／AE アップグレード"
                 ' There are six rows above, so this adds six.
                 _JOB_COUNT += 6
             Else
                 'iTERANインストール
-                frmPrg.ViewItem = "iTERAN／AE"
+                frmPrg.ViewItem = TITLE_iTERAN
                 frmPrg.WindowTitle = "iTERAN／AE インストール"
                 _JOB_COUNT += 1
             End If
