@@ -166,7 +166,7 @@ Public Class ClsConfirm
                 Dim targetSubKey As RegistryKey = Registry.LocalMachine.OpenSubKey(Path & System.IO.Path.DirectorySeparatorChar & keyName, False)
                 Dim dispName As String = CType(targetSubKey.GetValue("DisplayName"), String)
                 If Not dispName Is Nothing Then
-                    If dispName = "iTERAN" OrElse dispName = "iTERAN／AE" Then
+                    If dispName = iteran OrElse dispName = iteranAE Then
                         ' unInstallString is filled in registry enumeration order as a side
                         ' effect. Its index matches the count returned.
                         unInstallString(itCount) = CType(targetSubKey.GetValue("UninstallString"), String)
@@ -221,7 +221,7 @@ Public Class ClsConfirm
             ' dialog is shown when that folder fails SelectDirCheck or is the registry's.
             If InstallDir(0) = String.Empty OrElse iTERANCount = 2 Then
 
-                Dim programFilesPass As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), "iTERAN")
+                Dim programFilesPass As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), iteran)
                 If Directory.Exists(programFilesPass) AndAlso SelectDirCheck(programFilesPass) AndAlso _
                    Not programFilesPass.Equals(InstallDir(0).TrimEnd(Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase) Then
                     If InstallDir(0) = String.Empty Then
@@ -274,7 +274,7 @@ Public Class ClsConfirm
             Next
 
             If valVersion(0) >= 7 Then
-                Dim verupPath As String = System.IO.Path.Combine(AppPath, "verup")
+                Dim verupPath As String = System.IO.Path.Combine(AppPath, PAT_FILE_DIR_NEW)
                 Dim iTERANVerup As String = GetVersion(InstallDir(0))
                 Dim verupVerup As String = GetVersion(verupPath)
                 ' Versions made of numbers are compared part by part, so "7.10" is newer than
@@ -312,10 +312,10 @@ Public Class ClsConfirm
     Private Function SelectDirCheck(ByVal dirPath As String) As Boolean
         Try
 
-            Dim mdbPath As String = System.IO.Path.Combine(dirPath, "mdb")
-            Dim confPath As String = System.IO.Path.Combine(dirPath, "conf")
-            Dim iteranpath As String = System.IO.Path.Combine(mdbPath, "iteran.mdb")
-            Dim iteranxml As String = System.IO.Path.Combine(confPath, "iTeran.xml")
+            Dim mdbPath As String = System.IO.Path.Combine(dirPath, MDB_DIR)
+            Dim confPath As String = System.IO.Path.Combine(dirPath, CONF_DIR)
+            Dim iteranpath As String = System.IO.Path.Combine(mdbPath, ITERAN_MDB)
+            Dim iteranxml As String = System.IO.Path.Combine(confPath, ITERAN_XML)
 
             If Not System.IO.Directory.Exists(mdbPath) Then
                 Return False
@@ -344,7 +344,7 @@ Public Class ClsConfirm
 
         Try
 
-            Dim confPath As String = System.IO.Path.Combine(System.IO.Path.Combine(strRootPath, "conf"), "iTeran.xml")
+            Dim confPath As String = System.IO.Path.Combine(System.IO.Path.Combine(strRootPath, CONF_DIR), ITERAN_XML)
 
             Dim StrTanle As String = "iTeranConf"
 
@@ -360,7 +360,7 @@ Public Class ClsConfirm
 
             ' If the iTeranConf table is missing, Tables returns Nothing and the Select throws.
             ' The Catch then returns an empty string.
-            Dim drArray() As DataRow = DS.Tables(StrTanle).Select("Kubun='" & "VERSION" & "'")
+            Dim drArray() As DataRow = DS.Tables(StrTanle).Select("Kubun='" & KEY_VERSION & "'")
 
             If drArray.Length = 0 Then
                 Return String.Empty
@@ -406,7 +406,7 @@ Public Class ClsConfirm
             ' Each install adds its size plus 500 MB, and 150 MB is added once. needDiskSpace_TEMP
             ' stays 0. For example, installs of 320.5 MB and 80 MB need 320.5+500+80+500+150 =
             ' 1550.5 MB.
-            needDiskSpace = needDiskSpace + 150 + needDiskSpace_TEMP
+            needDiskSpace = needDiskSpace + v7_Install_Size + needDiskSpace_TEMP
 
             Dim freeDiskSpaceSize As Double = GetMainDiskFreeSpaceSize(workDrive)
             ugWork.WriteLog("必要な空き容量：" & CStr(needDiskSpace) & " " & DiskSpaceUnit, False)
@@ -524,7 +524,7 @@ Public Class ClsConfirm
             ' This drops the last character, so the registry path is expected to end with a
             ' separator. For example, "C:\iTERAN\" gives "C:\iTERAN". An empty path makes Left
             ' throw, and that is rethrown as a wrapped exception.
-            Dim confPath As String = System.IO.Path.Combine(Left(selectDir, Len(selectDir) - 1), "conf")
+            Dim confPath As String = System.IO.Path.Combine(Left(selectDir, Len(selectDir) - 1), CONF_DIR)
 
             Dim carName As String = String.Empty
             For Each carName In System.IO.Directory.GetDirectories(confPath)
@@ -534,7 +534,7 @@ Public Class ClsConfirm
 
                 Dim xmlFile As String = String.Empty
                 For Each xmlFile In System.IO.Directory.GetFiles(trnpath)
-                    If System.IO.Path.GetFileName(xmlFile) = "CFTRN.xml" Then
+                    If System.IO.Path.GetFileName(xmlFile) = CFTRN_XML Then
                         ' The first CFTRN.xml containing a CF010_PRT_NO = '3' row makes the whole
                         ' check True.
                         If GetCommunicateSetting(xmlFile) Then
@@ -569,7 +569,7 @@ Public Class ClsConfirm
 
             ' Because the column value is compared as the text '3', only rows whose value reads
             ' exactly "3" match.
-            Dim drArray() As DataRow = DS.Tables(strTable).Select("CF010_PRT_NO" & "='3'")
+            Dim drArray() As DataRow = DS.Tables(strTable).Select(CFTRN_KEY & "='3'")
 
             'レコードがない場合
             If drArray.Length = 0 Then
@@ -701,7 +701,7 @@ Public Class ClsConfirm
             ' iTERAN／AE to be registered and the registry install version to be 7.
             If statusID > 9 Then
                 '中断したステータスが7系アップグレードの場合
-                If InstalliTERAN("iTERAN／AE") = False Then
+                If InstalliTERAN(iteranAE) = False Then
                     ErrMsg += "iTERAN／AEがインストールされていません" & vbCrLf
                 Else
                     If Not ugWork.GetInstallVersionFromReg = 7 Then
@@ -713,14 +713,14 @@ Public Class ClsConfirm
                 Select Case iteranKind
                     ' Status 1 expects iTERAN／AE to still be registered.
                     Case 1
-                        If InstalliTERAN("iTERAN／AE") = False Then
+                        If InstalliTERAN(iteranAE) = False Then
                             ErrMsg += valVersion(0) & "系iTERAN／AEがインストールされていません" & vbCrLf
                         End If
                     ' Statuses 2 and 3 expect iTERAN／AE to be unregistered while its folder still
                     ' exists.
                     Case 2, 3
                         '2系統以上アップグレードはiTERAN／AEまで進んでいる場合
-                        If InstalliTERAN("iTERAN／AE") = True Then
+                        If InstalliTERAN(iteranAE) = True Then
                             ErrMsg += valVersion(0) & "系iTERAN／AEがインストールされています" & vbCrLf
                         Else
                             If Not Directory.Exists(InstallDir(0)) Then
@@ -733,20 +733,20 @@ Public Class ClsConfirm
                     Case 4, 5
                         '5cat系統数が2系統である場合、iTERAN／AE、iTERANの状況を確認
                         If iTERANCount = 2 Then
-                            If InstalliTERAN("iTERAN") = False Then
+                            If InstalliTERAN(iteran) = False Then
                                 ErrMsg += valVersion(1) & "系iTERANがインストールされていません" & vbCrLf
                             End If
-                            If InstalliTERAN("iTERAN／AE") = True Then
+                            If InstalliTERAN(iteranAE) = True Then
                                 ErrMsg += valVersion(0) & "系iTERAN／AEがインストールされています" & vbCrLf
                             End If
                         ElseIf iTERANCount = 1 Then
                             '5cat系統数が1系統である場合、iTERAN／AE、iTERANの状況を確認
                             If valVersion(0) >= 5 Then
-                                If InstalliTERAN("iTERAN／AE") = True Then
+                                If InstalliTERAN(iteranAE) = True Then
                                     ErrMsg += valVersion(0) & "系iTERAN／AEがインストールされています" & vbCrLf
                                 End If
                             Else
-                                If InstalliTERAN("iTERAN") = False Then
+                                If InstalliTERAN(iteran) = False Then
                                     ErrMsg += valVersion(0) & "系iTERANがインストールされていません" & vbCrLf
                                 End If
                             End If
@@ -757,7 +757,7 @@ Public Class ClsConfirm
                         '2系統以上アップグレードの場合
                         If iTERANCount = 2 Then
                             'iTERAN／AEのインストール、ファルダの状況を確認
-                            If InstalliTERAN("iTERAN／AE") = True Then
+                            If InstalliTERAN(iteranAE) = True Then
                                 ErrMsg += valVersion(0) & "系iTERAN／AEがインストールされています" & vbCrLf
                             Else
                                 If Directory.Exists(InstallDir(0)) Then
@@ -765,7 +765,7 @@ Public Class ClsConfirm
                                 End If
                             End If
                             'iTERANのインストール、ファルダの状況を確認
-                            If InstalliTERAN("iTERAN") = True Then
+                            If InstalliTERAN(iteran) = True Then
                                 ErrMsg += valVersion(1) & "系iTERANがインストールされています" & vbCrLf
                             Else
                                 If Not Directory.Exists(InstallDir(1)) Then
@@ -775,7 +775,7 @@ Public Class ClsConfirm
                         ElseIf iTERANCount = 1 Then
                             '5cat系統数が1系統である場合、iTERAN／AE、iTERANの状況を確認
                             If valVersion(0) >= 5 Then
-                                If InstalliTERAN("iTERAN／AE") = True Then
+                                If InstalliTERAN(iteranAE) = True Then
                                     ErrMsg += valVersion(0) & "系iTERAN／AEがインストールされています" & vbCrLf
                                 Else
                                     If Not Directory.Exists(InstallDir(0)) Then
@@ -783,7 +783,7 @@ Public Class ClsConfirm
                                     End If
                                 End If
                             Else
-                                If InstalliTERAN("iTERAN") = True Then
+                                If InstalliTERAN(iteran) = True Then
                                     ErrMsg += valVersion(0) & "系iTERANがインストールされています" & vbCrLf
                                 Else
                                     If Not Directory.Exists(InstallDir(0)) Then
@@ -797,7 +797,7 @@ Public Class ClsConfirm
                     Case 8, 9
                         If iTERANCount = 2 Then
                             'iTERAN／AEのインストール、ファルダの状況を確認
-                            If InstalliTERAN("iTERAN／AE") = True Then
+                            If InstalliTERAN(iteranAE) = True Then
                                 ErrMsg += valVersion(0) & "系iTERAN／AEがインストールされています" & vbCrLf
                             Else
                                 If Directory.Exists(InstallDir(0)) Then
@@ -805,7 +805,7 @@ Public Class ClsConfirm
                                 End If
                             End If
                             'iTERANのインストール、ファルダの状況を確認
-                            If InstalliTERAN("iTERAN") = True Then
+                            If InstalliTERAN(iteran) = True Then
                                 ErrMsg += valVersion(1) & "系iTERANがインストールされています" & vbCrLf
                             Else
                                 If Directory.Exists(InstallDir(1)) Then
@@ -815,7 +815,7 @@ Public Class ClsConfirm
                         ElseIf iTERANCount = 1 Then
                             '5cat系統数が1系統である場合、iTERAN／AE、iTERANの状況を確認
                             If valVersion(0) >= 5 Then
-                                If InstalliTERAN("iTERAN／AE") = True Then
+                                If InstalliTERAN(iteranAE) = True Then
                                     ErrMsg += valVersion(0) & "系iTERAN／AEがインストールされています" & vbCrLf
                                 Else
                                     If Directory.Exists(InstallDir(0)) Then
@@ -823,7 +823,7 @@ Public Class ClsConfirm
                                     End If
                                 End If
                             Else
-                                If InstalliTERAN("iTERAN") = True Then
+                                If InstalliTERAN(iteran) = True Then
                                     ErrMsg += valVersion(0) & "系iTERANがインストールされています" & vbCrLf
                                 Else
                                     If Directory.Exists(InstallDir(0)) Then

@@ -39,7 +39,7 @@ Public Class ClsUpGrade
     ''' Folder names that OtherFileShift does not copy, since the other steps handle them or leave
     ''' them out.
     ''' </summary>
-    Private iTERAN_Dirs() As String = {"bin", "bin2", "ACMSLiteNeo", "conf", "mdb", "rpt", "xsd", "wk", "Neo"}
+    Private iTERAN_Dirs() As String = {"bin", "bin2", Common.ACMSLITENEO_DIR, Common.CONF_DIR, Common.MDB_DIR, Common.RPT_DIR, Common.XSD_DIR, "wk", "Neo"}
 
     'スケジューラー関連定数
     Private Const c_OLD_SCHEDULE_SET As String = "ITTMR.xml"
@@ -72,7 +72,7 @@ Public Class ClsUpGrade
     Private Const c_COMM_INFO_KEY As String = "KEY"
 
     'パターンファイル最新化関連
-    Private patternFileDirs() As String = {"conf", "rpt", "xsd"}
+    Private patternFileDirs() As String = {Common.CONF_DIR, Common.RPT_DIR, Common.XSD_DIR}
     Private verup_Backup_Dir As String
     Private verupOld_Backup_Dir As String
 
@@ -88,7 +88,7 @@ Public Class ClsUpGrade
             ' Mid(..., 1, 3) keeps only the drive root of the temp path:
             ' "C:\Users\a\AppData\Local\Temp\" gives "C:\". The backup tree therefore lives at the
             ' root of that drive.
-            Dim dirName As String = Path.Combine(Mid(Path.GetTempPath, 1, 3), "iTERAN_Backup")
+            Dim dirName As String = Path.Combine(Mid(Path.GetTempPath, 1, 3), Common.UGBK_DIR)
             If Not Directory.Exists(dirName) Then
                 Directory.CreateDirectory(dirName)
             End If
@@ -96,7 +96,7 @@ Public Class ClsUpGrade
 
             StatusFilePath = String.Empty
             ' One log file per day, and every run on that day appends to it.
-            LogFilePath = Path.Combine(Path.Combine(Mid(Path.GetTempPath, 1, 3), "iTERAN_Backup"), "upLog_" + Format(Now(), "yyyyMMdd") + ".log")
+            LogFilePath = Path.Combine(Path.Combine(Mid(Path.GetTempPath, 1, 3), Common.UGBK_DIR), "upLog_" + Format(Now(), "yyyyMMdd") + ".log")
             If Directory.Exists(dirName) Then
                 ' An existing upStatus_* file is reused whatever its date, so a run resumed on a
                 ' later day continues from the saved status. Only when none exists is a file named
@@ -109,7 +109,7 @@ Public Class ClsUpGrade
                 Next
             End If
             If StatusFilePath = String.Empty Then
-                StatusFilePath = Path.Combine(Path.Combine(Mid(Path.GetTempPath, 1, 3), "iTERAN_Backup"), "upStatus_" + Format(Now(), "yyyyMMdd") + ".xml")
+                StatusFilePath = Path.Combine(Path.Combine(Mid(Path.GetTempPath, 1, 3), Common.UGBK_DIR), "upStatus_" + Format(Now(), "yyyyMMdd") + ".xml")
             End If
         Catch ex As Exception
             Throw New Exception("アップグレード作業クラス初期設定エラー: initUpGrade" + vbCrLf + ex.Message.ToString + vbCrLf + ex.StackTrace.ToString)
@@ -278,7 +278,7 @@ Public Class ClsUpGrade
                 WriteLog(Common.valVersion(i).ToString & "系iTERAN バックアップ開始")
                 ' Each installation gets its own subfolder, for example "iTERANver5" when
                 ' strVersion(i) is "5".
-                Common.workDirVersion(i) = Path.Combine(Me.Dir_Work, "iTERANver" + Common.strVersion(i))
+                Common.workDirVersion(i) = Path.Combine(Me.Dir_Work, Common.VER_DIR + Common.strVersion(i))
                 Directory.CreateDirectory(Common.workDirVersion(i))
                 CopyDirectory(Common.InstallDir(i), Common.workDirVersion(i))
                 ' i + 1 selects DIR_1/VER_1/INSTALL_DIR_1 or the _2 columns. Only two
@@ -303,7 +303,7 @@ Public Class ClsUpGrade
     '---------------------------------------------------------------
     Public Sub CreateBackupDir()
         Try
-            Dim dirName As String = Path.Combine(Mid(Path.GetTempPath, 1, 3), "iTERAN_Backup")
+            Dim dirName As String = Path.Combine(Mid(Path.GetTempPath, 1, 3), Common.UGBK_DIR)
             ' Seconds in the name keep each run's folder distinct, for example
             ' "upGrade_20240101093000".
             Dim dirNameAddInfo As String = "upGrade_" + Format(Now(), "yyyyMMddHHmmss")
@@ -691,9 +691,9 @@ Public Class ClsUpGrade
             ' "C:\App\" gives "C:\App". An empty value makes Left throw, which is reported as a
             ' settings error.
             iTERANv7Dir = Left(iTERANv7Dir, Len(iTERANv7Dir) - 1)
-            Dim conf7Dir As String = Path.Combine(iTERANv7Dir, "conf")
-            Dim rpt7Dir As String = Path.Combine(iTERANv7Dir, "rpt")
-            Dim xsd7Dir As String = Path.Combine(iTERANv7Dir, "xsd")
+            Dim conf7Dir As String = Path.Combine(iTERANv7Dir, Common.CONF_DIR)
+            Dim rpt7Dir As String = Path.Combine(iTERANv7Dir, Common.RPT_DIR)
+            Dim xsd7Dir As String = Path.Combine(iTERANv7Dir, Common.XSD_DIR)
 
             Dim confACMSDir As String = String.Empty
             Dim confOldDir As String = String.Empty
@@ -704,12 +704,12 @@ Public Class ClsUpGrade
             Dim xsdNewDir As String = String.Empty
             If Common.iTERANCount = 2 Then
                 '設定情報ファイル（conf,rpt,xsd）
-                confOldDir = Path.Combine(Common.workDirVersion(0), "conf")
-                confNewDir = Path.Combine(Common.workDirVersion(1), "conf")
-                rptOldDir = Path.Combine(Common.workDirVersion(0), "rpt")
-                rptNewDir = Path.Combine(Common.workDirVersion(1), "rpt")
-                xsdOldDir = Path.Combine(Common.workDirVersion(0), "xsd")
-                xsdNewDir = Path.Combine(Common.workDirVersion(1), "xsd")
+                confOldDir = Path.Combine(Common.workDirVersion(0), Common.CONF_DIR)
+                confNewDir = Path.Combine(Common.workDirVersion(1), Common.CONF_DIR)
+                rptOldDir = Path.Combine(Common.workDirVersion(0), Common.RPT_DIR)
+                rptNewDir = Path.Combine(Common.workDirVersion(1), Common.RPT_DIR)
+                xsdOldDir = Path.Combine(Common.workDirVersion(0), Common.XSD_DIR)
+                xsdNewDir = Path.Combine(Common.workDirVersion(1), Common.XSD_DIR)
 
                 '設定情報ファイル（conf,rpt,xsd）
                 WriteLog("[" & confNewDir & "]" & "から" & "[" & conf7Dir & "]" & "へコピー開始")
@@ -739,9 +739,9 @@ Public Class ClsUpGrade
                 CopyDirectory(xsdOldDir, xsd7Dir, False)
                 WriteLog("[" & xsdOldDir & "]" & "から" & "[" & xsd7Dir & "]" & "へコピー完了")
             ElseIf Common.iTERANCount = 1 Then
-                confOldDir = Path.Combine(Common.workDirVersion(0), "conf")
-                rptOldDir = Path.Combine(Common.workDirVersion(0), "rpt")
-                xsdOldDir = Path.Combine(Common.workDirVersion(0), "xsd")
+                confOldDir = Path.Combine(Common.workDirVersion(0), Common.CONF_DIR)
+                rptOldDir = Path.Combine(Common.workDirVersion(0), Common.RPT_DIR)
+                xsdOldDir = Path.Combine(Common.workDirVersion(0), Common.XSD_DIR)
 
                 WriteLog("[" & confOldDir & "]" & "から" & "[" & conf7Dir & "]" & "へコピー開始")
                 ' With a single installation, the old-format scheduler file is left out of conf
@@ -761,8 +761,8 @@ Public Class ClsUpGrade
             ' version 5 and the folder exists.
             If Common.valVersion(0) = 5 Then
                 'SAGA用設定ファイル（システム設定情報）、あった場合
-                Dim ACMSLiteNeoConf5Dir As String = Path.Combine(Path.Combine(Common.workDirVersion(0), "ACMSLiteNeo"), "Settings")
-                Dim ACMSLiteNeoConf7Dir As String = Path.Combine(Path.Combine(iTERANv7Dir, "ACMSLiteNeo"), "Settings")
+                Dim ACMSLiteNeoConf5Dir As String = Path.Combine(Path.Combine(Common.workDirVersion(0), Common.ACMSLITENEO_DIR), Common.SETTINGS_DIR)
+                Dim ACMSLiteNeoConf7Dir As String = Path.Combine(Path.Combine(iTERANv7Dir, Common.ACMSLITENEO_DIR), Common.SETTINGS_DIR)
                 If Directory.Exists(ACMSLiteNeoConf5Dir) Then
                     WriteLog("[" & ACMSLiteNeoConf5Dir & "]" & "から" & "[" & ACMSLiteNeoConf7Dir & "]" & "へコピー開始")
                     CopyDirectory(ACMSLiteNeoConf5Dir, ACMSLiteNeoConf7Dir, True)
@@ -775,7 +775,7 @@ Public Class ClsUpGrade
             schedulerInfoShift()
             'DUMMYのファイルの場合は、削除する
             If Common.SchedulerErrFlag = True AndAlso Common.newFileFlag = True Then
-                Dim dammyScheduler As String = Path.Combine(Path.Combine(iTERANv7Dir, "conf"), c_NEW_SCHEDULE_SET)
+                Dim dammyScheduler As String = Path.Combine(Path.Combine(iTERANv7Dir, Common.CONF_DIR), c_NEW_SCHEDULE_SET)
                 WriteLog("DUMMYのみのスケジューラファイル削除")
                 File.Delete(dammyScheduler)
             End If
@@ -844,12 +844,12 @@ Public Class ClsUpGrade
         Try
             Dim iTERANv7Dir As String = GetInstallDirFromReg()
             iTERANv7Dir = Left(iTERANv7Dir, Len(iTERANv7Dir) - 1)
-            Dim confDir As String = Path.Combine(iTERANv7Dir, "conf")
+            Dim confDir As String = Path.Combine(iTERANv7Dir, Common.CONF_DIR)
             Dim schedulerNewFile As String = Path.Combine(confDir, c_NEW_SCHEDULE_SET)
             Dim ds As DataSet = New DataSet
             Common.SchedulerErrFlag = False
             If Common.iTERANCount = 2 Then
-                Dim schedulerOldFile As String = Path.Combine(Path.Combine(Common.workDirVersion(1), "conf"), c_OLD_SCHEDULE_SET)
+                Dim schedulerOldFile As String = Path.Combine(Path.Combine(Common.workDirVersion(1), Common.CONF_DIR), c_OLD_SCHEDULE_SET)
 
                 If File.Exists(schedulerOldFile) Then
                     WriteLog("[" & schedulerOldFile & "]" & "＋" & "[" & schedulerNewFile & "]" & "スケジューラファイルマージ処理開始")
@@ -866,7 +866,7 @@ Public Class ClsUpGrade
                     WriteLog("スケジューラファイルマージ処理終了")
                 End If
             Else
-                Dim schedulerf5Dir As String = Path.Combine(Common.workDirVersion(0), "conf")
+                Dim schedulerf5Dir As String = Path.Combine(Common.workDirVersion(0), Common.CONF_DIR)
                 ' A single installation's old scheduler file is converted only when its version is
                 ' below 5.
                 If Common.valVersion(0) < 5 Then
@@ -1060,8 +1060,8 @@ Public Class ClsUpGrade
             Dim chainSettingFilePath As String = String.Empty
             Dim iTERANv7Dir As String = GetInstallDirFromReg()
             iTERANv7Dir = Left(iTERANv7Dir, Len(iTERANv7Dir) - 1)
-            iTERANv7Dir = Path.Combine(iTERANv7Dir, "conf")
-            Dim conf5Dir As String = Path.Combine(Common.workDirVersion(0), "conf")
+            iTERANv7Dir = Path.Combine(iTERANv7Dir, Common.CONF_DIR)
+            Dim conf5Dir As String = Path.Combine(Common.workDirVersion(0), Common.CONF_DIR)
             chainSettingFilePath = Path.Combine(conf5Dir, c_Setting_DelFile_NAME)
             If File.Exists(chainSettingFilePath) Then
                 fileExistCheck = True
@@ -1165,11 +1165,11 @@ Public Class ClsUpGrade
         Try
             Dim iTERANv7Dir As String = GetInstallDirFromReg()
             iTERANv7Dir = Left(iTERANv7Dir, Len(iTERANv7Dir) - 1)
-            Dim mdbDir As String = Path.Combine(iTERANv7Dir, "mdb")
+            Dim mdbDir As String = Path.Combine(iTERANv7Dir, Common.MDB_DIR)
 
             If Common.iTERANCount = 2 Then
-                Dim oldMdbDir As String = Path.Combine(Common.workDirVersion(0), "mdb")
-                Dim newMdbDir As String = Path.Combine(Common.workDirVersion(1), "mdb")
+                Dim oldMdbDir As String = Path.Combine(Common.workDirVersion(0), Common.MDB_DIR)
+                Dim newMdbDir As String = Path.Combine(Common.workDirVersion(1), Common.MDB_DIR)
 
                 ' valVersion(1) = 0 selects the path that merges into the installed iteran.mdb.
                 ' Any other value merges Old and New into it.
@@ -1188,9 +1188,9 @@ Public Class ClsUpGrade
                     WriteLog("[" & oldMdbDir & "]" & "から" & "[" & mdbDir & "]" & "へコピー完了")
 
                     'iteran.mdb
-                    Dim iteranMDB_Old As String = Path.Combine(oldMdbDir, "iteran.mdb")
-                    Dim iteranMDB_New As String = Path.Combine(newMdbDir, "iteran.mdb")
-                    Dim iteranMDB_V7 As String = Path.Combine(mdbDir, "iteran.mdb")
+                    Dim iteranMDB_Old As String = Path.Combine(oldMdbDir, Common.ITERAN_MDB)
+                    Dim iteranMDB_New As String = Path.Combine(newMdbDir, Common.ITERAN_MDB)
+                    Dim iteranMDB_V7 As String = Path.Combine(mdbDir, Common.ITERAN_MDB)
 
                     '新_サーバー用マスタデータベース（サーバー）
                     If File.Exists(iteranMDB_New) Then
@@ -1229,9 +1229,9 @@ Public Class ClsUpGrade
                     WriteLog("[" & oldMdbDir & "]" & "から" & "[" & mdbDir & "]" & "へコピー完了")
 
                     'iteran.mdb
-                    Dim iteranMDB_Old As String = Path.Combine(oldMdbDir, "iteran.mdb")
-                    Dim iteranMDB_New As String = Path.Combine(newMdbDir, "iteran.mdb")
-                    Dim iteranMDB_V7 As String = Path.Combine(mdbDir, "iteran.mdb")
+                    Dim iteranMDB_Old As String = Path.Combine(oldMdbDir, Common.ITERAN_MDB)
+                    Dim iteranMDB_New As String = Path.Combine(newMdbDir, Common.ITERAN_MDB)
+                    Dim iteranMDB_V7 As String = Path.Combine(mdbDir, Common.ITERAN_MDB)
                     If File.Exists(iteranMDB_Old) Then
                         If File.Exists(iteranMDB_New) Then
                             WriteLog("[" & iteranMDB_Old & "]" & "＋" & "[" & iteranMDB_New & "]" & "＋" & "[" & iteranMDB_V7 & "]" & "マージ処理開始")
@@ -1258,16 +1258,16 @@ Public Class ClsUpGrade
 
                 If Common.valVersion(0) = 0 Then
                     'iTERANがＩＢＭ製の場合
-                    Dim mdbDirV5 As String = Path.Combine(Common.workDirVersion(0), "mdb")
+                    Dim mdbDirV5 As String = Path.Combine(Common.workDirVersion(0), Common.MDB_DIR)
 
                     WriteLog("[" & mdbDirV5 & "]" & "から" & "[" & mdbDir & "]" & "へコピー開始")
                     CopyDirectory(mdbDirV5, mdbDir, True)
                     WriteLog("[" & mdbDirV5 & "]" & "から" & "[" & mdbDir & "]" & "へコピー完了")
 
                     'iteran.mdb
-                    Dim iteranMDB_V5 As String = Path.Combine(mdbDir, "iteran.mdb")
-                    Dim iteranMDB_Eco As String = Path.Combine(mdbDirV5, "iteran.mdb")
-                    Dim iteranMDB_V7 As String = Path.Combine(mdbDir, "iteran.mdb")
+                    Dim iteranMDB_V5 As String = Path.Combine(mdbDir, Common.ITERAN_MDB)
+                    Dim iteranMDB_Eco As String = Path.Combine(mdbDirV5, Common.ITERAN_MDB)
+                    Dim iteranMDB_V7 As String = Path.Combine(mdbDir, Common.ITERAN_MDB)
 
                     If File.Exists(iteranMDB_Eco) Then
                         WriteLog("[" & iteranMDB_V5 & "]" & "＋" & "[" & iteranMDB_Eco & "]" & "＋" & "[" & iteranMDB_V7 & "]" & "マージ処理開始")
@@ -1278,7 +1278,7 @@ Public Class ClsUpGrade
                         WriteLog("[" & iteranMDB_V5 & "]" & "＋" & "[" & iteranMDB_Eco & "]" & "＋" & "[" & iteranMDB_V7 & "]" & "マージ処理完了")
                     End If
                 Else
-                    Dim mdbDirV5 As String = Path.Combine(Common.workDirVersion(0), "mdb")
+                    Dim mdbDirV5 As String = Path.Combine(Common.workDirVersion(0), Common.MDB_DIR)
 
                     WriteLog("[" & mdbDirV5 & "]" & "から" & "[" & mdbDir & "]" & "へコピー開始")
                     ' Flag False overwrites the installed iteran.mdb with the backup's copy, with
@@ -1578,7 +1578,7 @@ Public Class ClsUpGrade
                 ' The flag filters files only at this level. Recursive calls use the default
                 ' False, so iteran.mdb or the old scheduler file in a subfolder is still copied.
                 If withOutiteranFlag Then
-                    If Not fi = "iteran.mdb" AndAlso Not fi = c_OLD_SCHEDULE_SET Then
+                    If Not fi = Common.ITERAN_MDB AndAlso Not fi = c_OLD_SCHEDULE_SET Then
                         File.Copy(fn, Path.Combine(destDirPath, fi), True)
                         File.SetAttributes(Path.Combine(destDirPath, fi), FileAttributes.Normal)
                     End If
@@ -1592,7 +1592,7 @@ Public Class ClsUpGrade
                 Dim di As String = Path.GetFileName(dir)
                 ' A "8080" folder directly under conf is merged file by file instead of
                 ' overwritten.
-                If thisDirName = "conf" AndAlso di = "8080" Then
+                If thisDirName = Common.CONF_DIR AndAlso di = "8080" Then
                     Dim combinedPath As String = Path.Combine(destDirPath, "8080")
                     FileCopyForObvino(dir, combinedPath)
                 Else
@@ -1731,9 +1731,9 @@ Public Class ClsUpGrade
             CreateVerupBackupDir()
             ' verupOld is optional and runs first. verup is required and runs second, so verup
             ' wins for files found in both.
-            If Directory.Exists(Path.Combine(Common.AppPath, "verupOld")) Then
+            If Directory.Exists(Path.Combine(Common.AppPath, Common.PAT_FILE_DIR_OLD)) Then
                 WriteLog("パターンファイル最新化処理開始（5系最新パターンファイル）")
-                If PatternFileVersionUp("verupOld", verupOld_Backup_Dir) = False Then
+                If PatternFileVersionUp(Common.PAT_FILE_DIR_OLD, verupOld_Backup_Dir) = False Then
                     WriteLog("パターンファイル最新化処理失敗（5系最新パターンファイル）")
                     ' 9 means failure and 0 means success.
                     Return 9
@@ -1744,7 +1744,7 @@ Public Class ClsUpGrade
             End If
 
             WriteLog("パターンファイル最新化処理開始（7系最新パターンファイル）")
-            If PatternFileVersionUp("verup", verup_Backup_Dir) = False Then
+            If PatternFileVersionUp(Common.PAT_FILE_DIR_NEW, verup_Backup_Dir) = False Then
                 WriteLog("パターンファイル最新化処理失敗（7系最新パターンファイル）")
                 Return 9
             End If
@@ -1779,7 +1779,7 @@ Public Class ClsUpGrade
                 ' and every other folder is fully copied and created when absent.
                 If comparer.Contains(newDirName) Then
                     CopyDirectoryForVersionUp(oldDirPath, newDirPath, backupDirPath, True)
-                ElseIf newDirName = "mdb" Then
+                ElseIf newDirName = Common.MDB_DIR Then
                     CopyDirectoryForMDBFileVersionUp(oldDirPath, newDirPath, backupDirPath)
                 Else
                     WriteLog("[" & oldDirPath & "]" & "から" & "[" & newDirPath & "]" & "へコピー開始")
@@ -1892,9 +1892,9 @@ Public Class ClsUpGrade
 
     Private Sub CreateVerupBackupDir()
         Try
-            Dim backupRootDir As String = Path.Combine(Path.Combine(Mid(Path.GetTempPath, 1, 3), "iTERAN_Backup"), "verup_" + Format(Now(), "yyyyMMddHHmmss"))
-            Dim oldBackupDir As String = Path.Combine(backupRootDir, "verupOld")
-            Dim newBackupDir As String = Path.Combine(backupRootDir, "verup")
+            Dim backupRootDir As String = Path.Combine(Path.Combine(Mid(Path.GetTempPath, 1, 3), Common.UGBK_DIR), "verup_" + Format(Now(), "yyyyMMddHHmmss"))
+            Dim oldBackupDir As String = Path.Combine(backupRootDir, Common.PAT_FILE_DIR_OLD)
+            Dim newBackupDir As String = Path.Combine(backupRootDir, Common.PAT_FILE_DIR_NEW)
 
             If Not Directory.Exists(backupRootDir) Then
                 Directory.CreateDirectory(backupRootDir)
@@ -1902,7 +1902,7 @@ Public Class ClsUpGrade
             End If
             ' The verupOld backup folder is created only when a verupOld source exists, although
             ' its path is stored either way.
-            If Directory.Exists(Path.Combine(Common.AppPath, "verupOld")) AndAlso (Not Directory.Exists(oldBackupDir)) Then
+            If Directory.Exists(Path.Combine(Common.AppPath, Common.PAT_FILE_DIR_OLD)) AndAlso (Not Directory.Exists(oldBackupDir)) Then
                 Directory.CreateDirectory(oldBackupDir)
                 WriteLog("５系最新バージョンアップ用バックアップフォルダ作成：" & oldBackupDir)
             End If

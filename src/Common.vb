@@ -34,8 +34,8 @@ Module Common
 
 #Region "アプリケーション"
     ''' <summary>
-    ''' This names the product in titles and messages. It is also the folder name appended to
-    ''' Program Files for the folder dialog's default path, so renaming it moves that default.
+    ''' This names the product in titles, messages and its Uninstall registration. It is also the
+    ''' folder name appended to Program Files, where the checks and the folder dialog look first.
     ''' </summary>
     Public Const iteran As String = "iTERAN"
     Public Const iteranAE As String = "iTERAN／AE"
@@ -54,11 +54,6 @@ Module Common
     Public Const COMM_ARGS As String = "/q"
     'パス文字列の定数
     Public Const MDB_DIR As String = "mdb"
-    ''' <summary>
-    ''' frmInstallDir.SelectDirCheck repeats these folder names and the ITERAN_XML and ITERAN_MDB
-    ''' file names as its own literals. A change here has to be made there too, or the folder check
-    ''' and the rest of the upgrade will look in different places.
-    ''' </summary>
     Public Const CONF_DIR As String = "conf"
     Public Const RPT_DIR As String = "rpt"
     Public Const XSD_DIR As String = "xsd"

@@ -150,17 +150,15 @@ Public Class frmInstallDir
     ''' </summary>
     Private Function SelectDirCheck(ByVal dirPath As String, ByRef errMsg As String) As Boolean
 
-        Const MDB_DIRECTORY As String = "mdb"
-        Const CONF_DIRECTORY As String = "conf"
         Dim dirMdb As String
         Dim dirConf As String
         Dim fileMdb As String
         Dim fileConf As String
         Try
-            dirMdb = Path.Combine(dirPath, MDB_DIRECTORY)
-            dirConf = Path.Combine(dirPath, CONF_DIRECTORY)
-            fileMdb = Path.Combine(dirMdb, "iteran.mdb")
-            fileConf = Path.Combine(dirConf, "iTeran.xml")
+            dirMdb = Path.Combine(dirPath, MDB_DIR)
+            dirConf = Path.Combine(dirPath, CONF_DIR)
+            fileMdb = Path.Combine(dirMdb, ITERAN_MDB)
+            fileConf = Path.Combine(dirConf, ITERAN_XML)
             errMsg = String.Empty
 
             ugWork.WriteLog("ユーザ選択フォルダ：" & dirPath, False)
