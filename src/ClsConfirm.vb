@@ -221,15 +221,15 @@ Public Class ClsConfirm
             ' dialog is shown when that folder fails SelectDirCheck or is the registry's.
             If InstallDir(0) = String.Empty OrElse iTERANCount = 2 Then
 
-                Dim programFilesPass As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), iteran)
-                If Directory.Exists(programFilesPass) AndAlso SelectDirCheck(programFilesPass) AndAlso _
-                   Not programFilesPass.Equals(InstallDir(0).TrimEnd(Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase) Then
+                Dim programFilesPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), iteran)
+                If Directory.Exists(programFilesPath) AndAlso SelectDirCheck(programFilesPath) AndAlso _
+                   Not programFilesPath.Equals(InstallDir(0).TrimEnd(Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase) Then
                     If InstallDir(0) = String.Empty Then
-                        InstallDir(0) = programFilesPass
+                        InstallDir(0) = programFilesPath
                     Else
-                        InstallDir(1) = programFilesPass
+                        InstallDir(1) = programFilesPath
                     End If
-                    ugWork.WriteLog("インストールディレクトリ取得：" & programFilesPass, False)
+                    ugWork.WriteLog("インストールディレクトリ取得：" & programFilesPath, False)
                 Else
 
                     Dim frmInstall As New frmInstallDir(ugWork)
@@ -346,7 +346,7 @@ Public Class ClsConfirm
 
             Dim confPath As String = System.IO.Path.Combine(System.IO.Path.Combine(strRootPath, CONF_DIR), ITERAN_XML)
 
-            Dim StrTanle As String = "iTeranConf"
+            Dim strTable As String = "iTeranConf"
 
             Dim verStr As String = String.Empty
 
@@ -360,7 +360,7 @@ Public Class ClsConfirm
 
             ' If the iTeranConf table is missing, Tables returns Nothing and the Select throws.
             ' The Catch then returns an empty string.
-            Dim drArray() As DataRow = DS.Tables(StrTanle).Select("Kubun='" & KEY_VERSION & "'")
+            Dim drArray() As DataRow = DS.Tables(strTable).Select("Kubun='" & KEY_VERSION & "'")
 
             If drArray.Length = 0 Then
                 Return String.Empty

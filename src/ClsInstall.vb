@@ -161,7 +161,7 @@ Public Class ClsInstall
 
             ' With iTERANCount 0 the loop does not run and the method returns True.
             For cnti As Integer = intCounter To iTERANCount - 1
-                Dim strResult As String = String.Empty
+                Dim intResult As Integer = 0
                 Dim pinfo As New System.Diagnostics.ProcessStartInfo()
 
                 Dim command As String = GetUnInstallString(valVersion(cnti))
@@ -185,14 +185,14 @@ Public Class ClsInstall
 
                     ProcOBJ.Start()
                     ProcOBJ.WaitForExit()
-                    strResult = ProcOBJ.ExitCode
+                    intResult = ProcOBJ.ExitCode
                     ProcOBJ.Close()
 
                     ' The first nonzero exit code stops the loop, so later installations and their
                     ' folders are left in place.
-                    If strResult <> 0 Then
-                        ugWork.WriteLog(valVersion(cnti).ToString & "系iTERAN アンインストールエラー" & vbCrLf & "エラーコード：" & strResult, True)
-                        MsgBox(valVersion(cnti).ToString & "系iTERAN アンインストール中にエラーが発生しました。[" & strResult & "]", MsgBoxStyle.Exclamation, "iTERAN アンインストール")
+                    If intResult <> 0 Then
+                        ugWork.WriteLog(valVersion(cnti).ToString & "系iTERAN アンインストールエラー" & vbCrLf & "エラーコード：" & intResult, True)
+                        MsgBox(valVersion(cnti).ToString & "系iTERAN アンインストール中にエラーが発生しました。[" & intResult & "]", MsgBoxStyle.Exclamation, "iTERAN アンインストール")
                         ErrorFlag = True
                         Return False
                     Else
@@ -248,19 +248,19 @@ Public Class ClsInstall
     Private Function GetUnInstallString(ByVal version As Integer) As String
         Dim strKey As String
         Dim strSubKey As String
-        Dim regTtl As Microsoft.Win32.RegistryKey
+        Dim regUninstall As Microsoft.Win32.RegistryKey
         Dim strSubkeys() As String
-        Dim regSubSub As Microsoft.Win32.RegistryKey
+        Dim regProduct As Microsoft.Win32.RegistryKey
         Dim strValue As String
-        Dim strUnString As String
+        Dim strUninstallString As String
 
         Try
             strKey = "Software\Microsoft\Windows\CurrentVersion\Uninstall"
-            strUnString = String.Empty
+            strUninstallString = String.Empty
 
             ' Searches the HKLM Uninstall subkeys for a DisplayName exactly equal to the product
             ' name and returns the UninstallString of the first match.
-            regTtl = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strKey, False)
+            regUninstall = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strKey, False)
 
             strValue = String.Empty
             ' Version 5 and later are registered under the name with a full-width slash. The
@@ -270,29 +270,29 @@ Public Class ClsInstall
             Else
                 strValue = iteran
             End If
-            strSubkeys = regTtl.GetSubKeyNames
+            strSubkeys = regUninstall.GetSubKeyNames
 
             For Each s As String In strSubkeys
                 strSubKey = s
-                regSubSub = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strKey _
+                regProduct = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strKey _
                                                                             & System.IO.Path.DirectorySeparatorChar _
                                                                             & strSubKey, _
                                                                             False)
-                Dim strDisplayName As String = CStr(regSubSub.GetValue("DisplayName"))
+                Dim strDisplayName As String = CStr(regProduct.GetValue("DisplayName"))
                 ' Subkeys without a DisplayName are skipped.
                 If strDisplayName IsNot Nothing Then
                     If strDisplayName = strValue Then
-                        strUnString = regSubSub.GetValue("UninstallString").ToString()
-                        regSubSub.Close()
+                        strUninstallString = regProduct.GetValue("UninstallString").ToString()
+                        regProduct.Close()
                         Exit For
                     End If
                 End If
-                regSubSub.Close()
+                regProduct.Close()
 
             Next
-            regTtl.Close()
+            regUninstall.Close()
 
-            Return strUnString
+            Return strUninstallString
 
         Catch ex As Exception
             ' Any registry error yields an empty string instead of an exception, the same result
@@ -478,13 +478,13 @@ Public Class ClsInstall
     ''' </summary>
     ''' <remarks></remarks>
     Public Function Framework4Install() As Boolean
-        Dim f4Work As String
+        Dim installerPath As String
         Try
-            f4Work = System.IO.Path.Combine(AppPath, _DF_46_EXE)
+            installerPath = System.IO.Path.Combine(AppPath, _DF_46_EXE)
             Dim clsconfirm As New ClsConfirm
             ' Shell with Wait True blocks until the installer exits, and /norestart leaves any
             ' reboot to the user.
-            Shell("""" & f4Work & """ /q /norestart", AppWinStyle.Hide, True)
+            Shell("""" & installerPath & """ /q /norestart", AppWinStyle.Hide, True)
             ugWork.WriteLog(".NET Framework 4.6インストール後検査", False)
 
             ' Success is judged only by the registry check, not by the installer's exit code.

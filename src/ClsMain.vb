@@ -53,7 +53,7 @@ Public Class ClsMain
 
         Try
             Dim clsconfirm As New ClsConfirm
-            Dim clsIrAppInstall As New ClsInstall(ugWork)
+            Dim clsAppInstall As New ClsInstall(ugWork)
             Dim iret As Integer = 0
 
             ' ステータスファイルが存在しなければステータスIDは0（新規処理開始）
@@ -173,7 +173,7 @@ Public Class ClsMain
             frmPrg.Message = "旧iTERANアンインストール中"
             frmPrg.ImageNow = jobCounter - 1
             ' Reached both from a fresh start and from a resume at status 1 to 7.
-            If clsIrAppInstall.UnInstall_iTERAN() = False Then
+            If clsAppInstall.UnInstall_iTERAN() = False Then
                 frmPrg.MessageBoxShow("旧iTERANのアンインストール中にエラーが発生しました", _
                                        frmPrg.Message, MsgBoxStyle.Exclamation)
                 ErrorFlag = True
@@ -188,7 +188,7 @@ InstallNewiTERAN:
             frmPrg.ImageNow = jobCounter - 1
             ugWork.WriteStatus("新iTERAN／AE インストール開始")
             ugWork.WriteLog("新iTERAN／AE インストール開始", False)
-            iret = clsIrAppInstall.InstalliTERAN()
+            iret = clsAppInstall.InstalliTERAN()
             ' Any nonzero installer exit code stops the upgrade here, including 9000 for a missing
             ' .msi.
             If iret <> 0 Then
@@ -301,13 +301,13 @@ UpdatePatternFile:
     ''' ListView内の進行色変更
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub changeListViewImage(ByVal value1 As Integer, ByVal value2 As Integer)
+    Private Sub changeListViewImage(ByVal fromCounter As Integer, ByVal toCounter As Integer)
         'ICON変更
 
         Try
-            ' Both bounds are inclusive and rows are indexed from zero: value1 2 and value2 4 set
+            ' Both bounds are inclusive and rows are indexed from zero: fromCounter 2 and toCounter 4 set
             ' rows 1, 2 and 3 to OK.
-            For cnti As Integer = value1 To value2
+            For cnti As Integer = fromCounter To toCounter
                 frmPrg.ImageOK = cnti - 1
             Next
         Catch ex As Exception

@@ -331,25 +331,25 @@ Public Class ClsUpGrade
     '---------------------------------------------------------------
     Private Sub DeleteDirectory(ByVal workDirPath As String)
         Try
-            Dim DirctoryList() As String = Directory.GetDirectories(workDirPath, "upGrade_*")
-            Dim maxDate As DateTime = DateTime.MinValue
+            Dim directoryList() As String = Directory.GetDirectories(workDirPath, "upGrade_*")
+            Dim oldestDate As DateTime = DateTime.MinValue
             Dim deleteDir As String = String.Empty
 
-            If DirctoryList.Length = 0 Then Return
+            If directoryList.Length = 0 Then Return
             ' Nothing is removed while fewer than three upGrade_* folders exist, and at most one
             ' folder is removed per call.
-            If DirctoryList.Length < 3 Then Return
+            If directoryList.Length < 3 Then Return
 
-            For Each strDirName As String In DirctoryList
+            For Each strDirName As String In directoryList
                 Dim chkDate As DateTime = Directory.GetCreationTime(strDirName)
-                If DateTime.Compare(maxDate, DateTime.MinValue) = 0 Then
+                If DateTime.Compare(oldestDate, DateTime.MinValue) = 0 Then
                     deleteDir = strDirName
                 Else
-                    If DateTime.Compare(chkDate, maxDate) < 0 Then
+                    If DateTime.Compare(chkDate, oldestDate) < 0 Then
                         deleteDir = strDirName
                     End If
                 End If
-                If deleteDir = strDirName Then maxDate = chkDate
+                If deleteDir = strDirName Then oldestDate = chkDate
             Next
             ' Recursive Directory.Delete fails on read-only files, so the attributes are cleared
             ' first.
@@ -775,9 +775,9 @@ Public Class ClsUpGrade
             schedulerInfoShift()
             'DUMMYのファイルの場合は、削除する
             If Common.SchedulerErrFlag = True AndAlso Common.newFileFlag = True Then
-                Dim dammyScheduler As String = Path.Combine(Path.Combine(iTERANv7Dir, Common.CONF_DIR), c_NEW_SCHEDULE_SET)
+                Dim dummyScheduler As String = Path.Combine(Path.Combine(iTERANv7Dir, Common.CONF_DIR), c_NEW_SCHEDULE_SET)
                 WriteLog("DUMMYのみのスケジューラファイル削除")
-                File.Delete(dammyScheduler)
+                File.Delete(dummyScheduler)
             End If
 
             'Chainコマンド設定ファイル削除処理
@@ -997,12 +997,12 @@ Public Class ClsUpGrade
     '   机能説明  :   
     '   备考    : 
     '---------------------------------------------------------------
-    Private Function mergeSchedulerFile(ByRef ds As DataSet, ByVal oldSchdulerFile As String, ByVal newSchedulerFile As String, ByVal oldFlag As Boolean) As Boolean
+    Private Function mergeSchedulerFile(ByRef ds As DataSet, ByVal oldSchedulerFile As String, ByVal newSchedulerFile As String, ByVal oldFlag As Boolean) As Boolean
         Try
             Dim oldDs As DataSet = New DataSet
             Dim newDs As DataSet = New DataSet
             Dim resultDs As DataSet = New DataSet
-            oldDs.ReadXml(oldSchdulerFile)
+            oldDs.ReadXml(oldSchedulerFile)
             newDs.ReadXml(newSchedulerFile)
             If oldFlag = True Then
                 For Each dt As DataTable In oldDs.Tables
@@ -1119,7 +1119,7 @@ Public Class ClsUpGrade
         Try
             Dim Xmlds_chk As DataSet = New DataSet
             Dim drsChk As DataRow() = Nothing
-            Dim useAcmsHuFlag As Boolean = False
+            Dim useAcmsFlag As Boolean = False
             Try
                 Xmlds_chk.ReadXml(commInfoPath)
             Catch ex As Exception
@@ -1143,13 +1143,13 @@ Public Class ClsUpGrade
             drsChk = Xmlds_chk.Tables(0).Select("KEY ='" & c_AcmsLite_Key & "'")
             WriteLog(commInfoPath + "[" + CType(drsChk.Length, String) + "]")
             If drsChk.Length > 0 Then
-                useAcmsHuFlag = True
+                useAcmsFlag = True
             End If
 
             Xmlds_chk.Dispose()
             Xmlds_chk = Nothing
 
-            Return useAcmsHuFlag
+            Return useAcmsFlag
         Catch ex As Exception
             Throw New Exception("ACMSLite設定確認処理エラー: useACMSLite" + vbCrLf + ex.Message.ToString + vbCrLf + ex.StackTrace)
         End Try
@@ -1636,29 +1636,29 @@ Public Class ClsUpGrade
         Try
             Dim sourceDs As DataSet = New DataSet
             Dim destDs As DataSet = New DataSet
-            Dim margedDs As DataSet = New DataSet
+            Dim mergedDs As DataSet = New DataSet
             WriteLog("田原屋対応：[" & sourceFilePath & "]" & "＋" & "[" & destFilePath & "]" & "マージ処理開始")
 
             sourceDs.ReadXml(sourceFilePath)
             destDs.ReadXml(destFilePath)
             ' The source rows are loaded first and the destination rows are merged on top. The
             ' merged result then replaces the destination file.
-            margedDs.Merge(sourceDs, True, MissingSchemaAction.AddWithKey)
-            margedDs.Merge(destDs, True, MissingSchemaAction.AddWithKey)
+            mergedDs.Merge(sourceDs, True, MissingSchemaAction.AddWithKey)
+            mergedDs.Merge(destDs, True, MissingSchemaAction.AddWithKey)
             ' Tables read from XML have no key, so Merge appends every row: a row that both files
             ' hold is kept once.
-            For Each table As DataTable In margedDs.Tables
+            For Each table As DataTable In mergedDs.Tables
                 Dim entries As New ArrayList
                 For Each row As DataRow In table.Select()
                     Dim entry As String = String.Join(vbTab, row.ItemArray)
                     If entries.Contains(entry) Then row.Delete() Else entries.Add(entry)
                 Next
             Next
-            margedDs.AcceptChanges()
-            margedDs.WriteXml(destFilePath)
+            mergedDs.AcceptChanges()
+            mergedDs.WriteXml(destFilePath)
             sourceDs = Nothing
             destDs = Nothing
-            margedDs = Nothing
+            mergedDs = Nothing
 
             WriteLog("田原屋対応：[" & sourceFilePath & "]" & "＋" & "[" & destFilePath & "]" & "マージ処理完了")
 

@@ -33,7 +33,7 @@ Friend Module Main
             '前提条件のチェック用クラス
             Dim ClsConf As New ClsConfirm
 
-            Dim ITRANCheckO As Integer = 0
+            Dim iTERANCheck As Integer = 0
             Dim CmdCount As Integer = CmdArgs.Length
             Dim Comp_Mode As Integer = 0
 
@@ -70,16 +70,16 @@ Friend Module Main
             ugWork.WriteLog("OS情報取得開始", False)
             'OS情報を取得してグローバル変数に設定
             '(最終部でチェック用クラスのOS情報取得関数を実行)
-            Dim Boo As Integer = ClsConf.installOSCheck()
+            Dim OSCheck As Integer = ClsConf.installOSCheck()
             ' 1 means a failed precondition with its own message in ErrMsg, and 9 means an
             ' unsupported OS. Both end with exit code 99.
-            If Boo = 1 Then
+            If OSCheck = 1 Then
                 MsgBox(ClsConf.ErrMsg & vbCrLf & "インストールを中止します。", MsgBoxStyle.Exclamation, "iTERAN/AEインストール")
                 ugWork.WriteLog(ClsConf.ErrMsg, True)
                 ugWork.WriteLog("処理中止", False)
                 Main = 99
                 Exit Function
-            ElseIf Boo = 9 Then
+            ElseIf OSCheck = 9 Then
                 MsgBox("本OSはサポートしておりません。" & vbCrLf & "インストールを中止します。", MsgBoxStyle.Exclamation, "iTERAN/AEインストール")
                 ugWork.WriteLog("サポート外OSサービスパック", True)
                 ugWork.WriteLog("処理中止", False)
@@ -128,11 +128,11 @@ Friend Module Main
             Else
                 'iTERANの状態判別用関数をコールして現在のiTERAN状態をチェック
                 ugWork.WriteLog("iTERANインストール状況確認開始", False)
-                ITRANCheckO = ClsConf.iTERANSituation(ugWork)
+                iTERANCheck = ClsConf.iTERANSituation(ugWork)
                 ' Only a normal run asks for confirmation or stops on OSID 1 or 2. A component run
                 ' skips both.
                 If Comp_Mode = 0 Then
-                    If ITRANCheckO = 0 OrElse ITRANCheckO = 8 Then
+                    If iTERANCheck = 0 OrElse iTERANCheck = 8 Then
                         ugWork.WriteLog("アップグレード処理確認メッセージ表示", False)
                         If MsgBox("iTERANのアップグレードを開始します。" & vbCrLf & _
                            "よろしいですか？" & vbCrLf & _
@@ -145,7 +145,7 @@ Friend Module Main
                         Else
                             ugWork.WriteLog("アップグレード処理確認メッセージユーザ承認ＯＫ", False)
                         End If
-                    ElseIf ITRANCheckO = 1 Then
+                    ElseIf iTERANCheck = 1 Then
                         If OSID = 1 OrElse OSID = 2 Then
                             MsgBox("本OSはサポートしておりません。" & vbCrLf & "インストールを中止します。", MsgBoxStyle.Exclamation, "iTERAN/AEインストール")
                             ugWork.WriteLog("サポート外OSサービスパック", True)
@@ -158,11 +158,11 @@ Friend Module Main
                 ugWork.WriteLog("iTERANインストール状況確認終了", False)
                 ' 9 stops with code 1. 8 takes the path for an older product. Other values go to
                 ' InstallFrm.
-                If ITRANCheckO = 9 Then
+                If iTERANCheck = 9 Then
                     ugWork.WriteLog("処理中止", False)
                     Main = 1
                     Exit Function
-                ElseIf ITRANCheckO = 8 Then
+                ElseIf iTERANCheck = 8 Then
                     '古いiTERANの場合、.netフレームワークとCERTのインストールのため、
                     'InstallFrm()を使わず、frmMainのダイアログを使う
                     'keyを再スタートのためのものに、１５を記入
@@ -282,9 +282,9 @@ Friend Module Main
                     End If
                 Else
                     '単体（途中終了含む）の場合、Messageを判断して、installModeを設定する
-                    If ITRANCheckO = 1 Then
+                    If iTERANCheck = 1 Then
                         installMode = 0
-                    ElseIf ITRANCheckO = 0 Then
+                    ElseIf iTERANCheck = 0 Then
                         installMode = 1
                     End If
                     'ダイアログ表示と処理設定
