@@ -193,7 +193,7 @@ Public Class ClsConfirm
 
             iTERANCount = GetiTERANInstallCount()
 
-            ugWork.WriteLog("iTERANインストール数：" & CStr(iTERANCount), False)
+            ugWork.WriteLog("iTERANインストール数：" & iTERANCount, False)
 
             ' Return codes: 1 means no install found, 9 means abort (the user has been told or has
             ' cancelled), 8 means only the pattern files are refreshed, and 0 means the upgrade
@@ -388,8 +388,7 @@ Public Class ClsConfirm
 
         Try
 
-            Dim needDiskSpace As Double = CDbl(0)
-            Dim needDiskSpace_TEMP As Double = CDbl(0)
+            Dim needDiskSpace As Double = 0
             Dim DiskSpaceUnit As String = "MB"
             Dim workDrive As String = Path.GetTempPath
 
@@ -403,14 +402,13 @@ Public Class ClsConfirm
                 needDiskSpace = needDiskSpace + 500
             Next
 
-            ' Each install adds its size plus 500 MB, and 150 MB is added once. needDiskSpace_TEMP
-            ' stays 0. For example, installs of 320.5 MB and 80 MB need 320.5+500+80+500+150 =
-            ' 1550.5 MB.
-            needDiskSpace = needDiskSpace + v7_Install_Size + needDiskSpace_TEMP
+            ' Each install adds its size plus 500 MB, and 150 MB is added once. For example,
+            ' installs of 320.5 MB and 80 MB need 320.5+500+80+500+150 = 1550.5 MB.
+            needDiskSpace = needDiskSpace + v7_Install_Size
 
             Dim freeDiskSpaceSize As Double = GetMainDiskFreeSpaceSize(workDrive)
-            ugWork.WriteLog("必要な空き容量：" & CStr(needDiskSpace) & " " & DiskSpaceUnit, False)
-            ugWork.WriteLog("ディスクの空き容量[" & workDrive & "]：" & CStr(freeDiskSpaceSize) & " " & DiskSpaceUnit, False)
+            ugWork.WriteLog("必要な空き容量：" & needDiskSpace & " " & DiskSpaceUnit, False)
+            ugWork.WriteLog("ディスクの空き容量[" & workDrive & "]：" & freeDiskSpaceSize & " " & DiskSpaceUnit, False)
 
             If needDiskSpace > freeDiskSpaceSize Then
                 ' This rounds up to whole hundreds of MB only for the message. For example, 1550.5
@@ -449,7 +447,7 @@ Public Class ClsConfirm
 
             ' FreeSpace is in bytes and is converted to MB using 1000-based units, matching
             ' GetDirSize. For example, 52,428,800,000 bytes gives 52428.8.
-            Return Math.Round(CDbl(CULng(disk.Properties("FreeSpace").Value).ToString()) / 1000 / 1000, 2)
+            Return Math.Round(CDbl(disk.Properties("FreeSpace").Value) / 1000 / 1000, 2)
 
         Catch ex As Exception
             Throw New Exception(ex.Message.ToString & vbCrLf & ex.StackTrace.ToString)
@@ -465,7 +463,6 @@ Public Class ClsConfirm
             ' adds 500 MB for that install.
             Dim size As Long = GetDirectorySize(di)
 
-            Dim sizeKB As Double = CDbl(size)
             Dim sizeMB As Double = Math.Round(size / 1000 / 1000, 2)
             Return sizeMB
 
@@ -709,8 +706,7 @@ Public Class ClsConfirm
                     End If
                 End If
             Else
-                Dim iteranKind As Integer = statusID
-                Select Case iteranKind
+                Select Case statusID
                     ' Status 1 expects iTERAN／AE to still be registered.
                     Case 1
                         If InstalliTERAN(iteranAE) = False Then
@@ -852,10 +848,9 @@ Public Class ClsConfirm
     Public Function checkFrameWork4Reg(ByVal ugWork As ClsUpGrade) As Boolean
 
         '.NETFW4関連変数の初期化
-        Dim dotNetFW4Ver As String = String.Empty
-        Dim dotNetFW4_ReleaseVer As Decimal = CDec(0)
+        Dim dotNetFW4_ReleaseVer As Decimal = 0
         ' The code treats Release values below this as needing 4.6.
-        Dim dotNetFW4_ReleaseVerCheck As Decimal = CDec(393295)
+        Dim dotNetFW4_ReleaseVerCheck As Decimal = 393295
         Dim dotNetFW4Key As RegistryKey
         Try
             dotNetFW4Key = Microsoft.Win32.Registry.LocalMachine

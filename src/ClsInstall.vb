@@ -320,8 +320,6 @@ Public Class ClsInstall
             Dim clsconfirm As New ClsConfirm
 
             'インストール処理実行
-            appResult = 0
-
             appResult = Install_Application(strCommand, COMM_ARGS, appName)
 
             ' The return value is the installer's exit code; this confirmation call does not
@@ -394,7 +392,6 @@ Public Class ClsInstall
 
             Dim clsconfirm As New ClsConfirm
 
-            appResult = 0
             appResult = Install_Application(strCommand, COMM_ARGS, CryRepoRuntime)
 
             If Not clsconfirm.InstallApp(CryRepoRuntimeRegName) Then
@@ -453,7 +450,7 @@ Public Class ClsInstall
     Public Function MDAC_Install() As Integer
         Try
             Dim strCommand As String
-            Dim appResult As String = String.Empty
+            Dim appResult As Integer = 0
             Dim clsconfirm As New ClsConfirm
 
             'コマンドパス
@@ -463,7 +460,7 @@ Public Class ClsInstall
 
             clsconfirm.MDACInstall()
 
-            Return CInt(appResult)
+            Return appResult
 
         Catch ex As Exception
             Throw New Exception(MDAC_APP & _

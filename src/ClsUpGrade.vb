@@ -203,7 +203,7 @@ Public Class ClsUpGrade
             Return Registry.LocalMachine.OpenSubKey(strSoftWareDIR, False).GetValue("INSTALL_VERSION").ToString
         Catch ex As Exception
             ' A missing key or value gives "0".
-            Return CStr(0)
+            Return "0"
         End Try
     End Function
 
@@ -1359,8 +1359,8 @@ Public Class ClsUpGrade
             'テーブル名をArrayListに格納
             For i As Integer = 0 To MDB.TableDefs.Count - 1
                 ' Access system tables (MSys*) are excluded, so only user tables are merged.
-                If Not CType(MDB.TableDefs(i), TableDef).Name Like "MSys*" Then
-                    tbArray.Add(CType(MDB.TableDefs(i), TableDef).Name)
+                If Not MDB.TableDefs(i).Name Like "MSys*" Then
+                    tbArray.Add(MDB.TableDefs(i).Name)
                 End If
             Next
             '接続クローズ
@@ -1448,7 +1448,7 @@ Public Class ClsUpGrade
             MDB = MDBENGINEObj.OpenDatabase(DB_Path)
 
             For i As Integer = 0 To MDB.TableDefs.Count - 1
-                If CType(MDB.TableDefs(i), TableDef).Name = tbName Then
+                If MDB.TableDefs(i).Name = tbName Then
                     Return True
                 End If
             Next
@@ -1492,8 +1492,7 @@ Public Class ClsUpGrade
             da.Fill(NewDataSet, tbName)
 
             '↓更新及びインサートに使うDataTableオブジェクトの定義
-            Dim MergeDt As New DataTable
-            MergeDt = NewDataSet.Tables(tbName)
+            Dim MergeDt As DataTable = NewDataSet.Tables(tbName)
 
             '新しく書き込むデータテーブルを作成する。
             Dim cnt As Integer
@@ -1795,7 +1794,6 @@ Public Class ClsUpGrade
 
     Private Sub CopyDirectoryForVersionUp(ByVal sourceDirPath As String, ByVal destDirPath As String, ByVal backupDir As String, ByVal dirExistFlag As Boolean)
         Try
-            Dim thisDirName As String = Path.GetFileName(sourceDirPath)
             If Not Directory.Exists(sourceDirPath) Then
                 Return
             End If
@@ -1855,7 +1853,6 @@ Public Class ClsUpGrade
     End Sub
     Private Sub CopyDirectoryForMDBFileVersionUp(ByVal sourceDirPath As String, ByVal destDirPath As String, ByVal backupDir As String)
         Try
-            Dim thisDirName As String = Path.GetFileName(sourceDirPath)
             If Not Directory.Exists(sourceDirPath) Then
                 Return
             End If

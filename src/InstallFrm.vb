@@ -132,7 +132,7 @@ Public Class InstallFrm
                                     "エラーコード：" & ReturnCode, True)
                     frm.ImageError() = Common.jobCounter - 1
                     Call frm.MessageBoxShow("Crystal Reports Runtime のインストールできませんでした。[" & _
-                                            CStr(ReturnCode) & "]", "Crystal Reports Runtime インストールエラー", MsgBoxStyle.Exclamation)
+                                            ReturnCode & "]", "Crystal Reports Runtime インストールエラー", MsgBoxStyle.Exclamation)
                     Common.ErrorFlag = True        'インストール終了のフラグ、失敗する
                     MyEndFlg = True                'インストール終了のフラグ、成功
                     Return ReturnCode
@@ -193,7 +193,7 @@ Public Class InstallFrm
                                     "エラーコード：" & ReturnCode, True)
                     frm.ImageError() = Common.jobCounter - 1
                     Call frm.MessageBoxShow("新iTERAN／AE インストール中にエラーが発生しました。[" & _
-                                          CStr(ReturnCode) & "]", frm.Message, MsgBoxStyle.Exclamation)
+                                          ReturnCode & "]", frm.Message, MsgBoxStyle.Exclamation)
                     Common.ErrorFlag = True        'インストール終了のフラグ、失敗する
                     MyEndFlg = True                'インストール終了のフラグ、成功
                     Return ReturnCode

@@ -34,7 +34,6 @@ Friend Module Main
             Dim ClsConf As New ClsConfirm
 
             Dim iTERANCheck As Integer = 0
-            Dim CmdCount As Integer = CmdArgs.Length
             Dim Comp_Mode As Integer = 0
 
             ' Only the first argument is looked at. A numeric one sets Comp_Mode; anything else,

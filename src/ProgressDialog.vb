@@ -14,14 +14,13 @@ Public Class ProgressDialog
     Private ownerForm As System.Windows.Forms.Form
     Private thread As System.Threading.Thread
 
-    Private _minimum As Integer = CInt(0)
-    Private _maximum As Integer = CInt(100)
-    Private _value As Integer = CInt(0)
-    Private _message As String = CStr("")
-    Private _title As String = CStr("")
+    Private _minimum As Integer = 0
+    Private _maximum As Integer = 100
+    Private _value As Integer = 0
+    Private _message As String = ""
+    Private _title As String = ""
     Private _viewItem As String = String.Empty
-    Private _viewImage As Integer = CInt(0)
-    Private _viewIndex As Integer = CInt(0)
+    Private _viewIndex As Integer = 0
 
     Public Property Minimum() As Integer
         Get

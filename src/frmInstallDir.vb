@@ -77,7 +77,7 @@ Public Class frmInstallDir
             Dim errMsg As String = String.Empty
             Dim auPath As String = txtAppPath.Text
             ' Whitespace-only text passes here and is then rejected by the Directory.Exists check.
-            If auPath.Equals(String.Empty) OrElse auPath.Equals("") Then
+            If auPath.Equals(String.Empty) Then
                 MsgBox(iteran & "インストールフォルダが入力されていません", MsgBoxStyle.Exclamation, "フォルダ指定なし")
                 Exit Sub
             End If

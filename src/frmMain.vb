@@ -15,11 +15,9 @@ Public Class frmMain
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
 
         Try
-            Dim IdGetRslt As String
             ' Stripping every "・" first keeps the label from growing, so the base text must not
             ' itself contain "・".
-            IdGetRslt = Replace(Label3.Text, "・", "")
-            Label3.Text = IdGetRslt
+            Label3.Text = Replace(Label3.Text, "・", "")
             TimerCount += 1
             ' One to five dots in turn: tick 1 shows two dots, tick 4 shows five, tick 5 shows
             ' one.
