@@ -598,7 +598,7 @@ Public Class ClsConfirm
             ' For example, "Service Pack 1" becomes "1", which gives 1. An empty ServicePack
             ' string gives 0.
             Dim checkStr As String = Replace(OS.ServicePack, "Service Pack ", "")
-            Dim servicePack As Decimal = GetDecItem(checkStr)
+            Dim servicePack As Decimal = GetDecimalItem(checkStr)
 
             If OS.Platform = PlatformID.Win32NT Then
                 ' Environment.OSVersion reports 6.2 on Windows 8.1 and later unless the
@@ -653,24 +653,6 @@ Public Class ClsConfirm
             Return 9
         End Try
 
-    End Function
-
-    Private Function GetDecItem(ByVal obj As Object) As Decimal
-        Try
-            Dim ret As Decimal = 0
-
-            ' Nothing is not DBNull. It becomes "", fails TryParse and gives 0.
-            If IsDBNull(obj) Then
-                Return 0
-            ElseIf Decimal.TryParse(CStr(obj), ret) Then
-                Return ret
-            Else
-                Return 0
-            End If
-
-        Catch ex As Exception
-            Return 0
-        End Try
     End Function
 
     Public Function ReRunConfirm(ByVal ugWork As ClsUpGrade) As Boolean
