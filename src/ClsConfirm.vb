@@ -314,7 +314,7 @@ Public Class ClsConfirm
 
             Dim mdbPath As String = System.IO.Path.Combine(dirPath, MDB_DIR)
             Dim confPath As String = System.IO.Path.Combine(dirPath, CONF_DIR)
-            Dim iteranpath As String = System.IO.Path.Combine(mdbPath, ITERAN_MDB)
+            Dim iteranmdb As String = System.IO.Path.Combine(mdbPath, ITERAN_MDB)
             Dim iteranxml As String = System.IO.Path.Combine(confPath, ITERAN_XML)
 
             If Not System.IO.Directory.Exists(mdbPath) Then
@@ -325,7 +325,7 @@ Public Class ClsConfirm
                 Return False
             End If
 
-            If Not System.IO.File.Exists(iteranpath) Then
+            If Not System.IO.File.Exists(iteranmdb) Then
                 Return False
             End If
 

@@ -802,7 +802,7 @@ Public Class ClsUpGrade
             Dim workDirName As String = String.Empty
             Dim oldDirPath As String = String.Empty
             Dim newDirPath As String = String.Empty
-            Dim comparer As New ArrayList(iTERAN_Dirs)
+            Dim skippedDirs As New ArrayList(iTERAN_Dirs)
             If Common.iTERANCount = 2 Then
                 For Each oldDirPath In Directory.GetDirectories(Common.workDirVersion(1))
                     ' The last element of the split path is the folder's own name.
@@ -811,7 +811,7 @@ Public Class ClsUpGrade
                     ' Folders named in iTERAN_Dirs are skipped because they are handled elsewhere.
                     ' Index 1 is copied first and Index 0 second, so for shared files the Index 0
                     ' copy is the one left.
-                    If Not comparer.Contains(workDirName) Then
+                    If Not skippedDirs.Contains(workDirName) Then
                         newDirPath = Path.Combine(Common.workDirVersion(1), workDirName)
                         WriteLog("[" & newDirPath & "]" & "から" & "[" & Path.Combine(iTERANv7Dir, workDirName) & "]" & "へコピー開始")
                         CopyDirectory(newDirPath, Path.Combine(iTERANv7Dir, workDirName), False)
@@ -822,7 +822,7 @@ Public Class ClsUpGrade
             For Each oldDirPath In Directory.GetDirectories(Common.workDirVersion(0))
                 Dim ary() As String = Split(oldDirPath, Common.DirSep)
                 workDirName = ary(UBound(ary))
-                If Not comparer.Contains(workDirName) Then
+                If Not skippedDirs.Contains(workDirName) Then
                     newDirPath = Path.Combine(Common.workDirVersion(0), workDirName)
                     WriteLog("[" & newDirPath & "]" & "から" & "[" & Path.Combine(iTERANv7Dir, workDirName) & "]" & "へコピー開始")
                     CopyDirectory(newDirPath, Path.Combine(iTERANv7Dir, workDirName), False)
@@ -1759,24 +1759,24 @@ Public Class ClsUpGrade
     Private Function PatternFileVersionUp(ByVal dirName As String, ByVal backupDir As String) As Boolean
         Try
             Dim appDir As String = Common.AppPath
-            Dim dirCollection As String = Path.Combine(appDir, dirName)
+            Dim patternDir As String = Path.Combine(appDir, dirName)
             '書き換え対象ディレクトリ
-            Dim comparer As New ArrayList(patternFileDirs)
+            Dim rewriteDirs As New ArrayList(patternFileDirs)
             Dim iTERANv7Dir As String = GetInstallDirFromReg()
             iTERANv7Dir = Left(iTERANv7Dir, Len(iTERANv7Dir) - 1)
 
-            If Not Directory.Exists(dirCollection) Then
+            If Not Directory.Exists(patternDir) Then
                 WriteLog("パターンファイル最新化エラー：[" & dirName & "]ディレクトリが存在しません")
                 Return False
             End If
-            For Each oldDirPath As String In Directory.GetDirectories(dirCollection)
+            For Each oldDirPath As String In Directory.GetDirectories(patternDir)
                 Dim newDirName As String = Path.GetFileName(oldDirPath)
                 Dim newDirPath As String = Path.Combine(iTERANv7Dir, newDirName)
                 Dim backupDirPath As String = Path.Combine(backupDir, newDirName)
 
                 ' conf, rpt and xsd refresh only existing subfolders, mdb adds only missing files,
                 ' and every other folder is fully copied and created when absent.
-                If comparer.Contains(newDirName) Then
+                If rewriteDirs.Contains(newDirName) Then
                     CopyDirectoryForVersionUp(oldDirPath, newDirPath, backupDirPath, True)
                 ElseIf newDirName = Common.MDB_DIR Then
                     CopyDirectoryForMDBFileVersionUp(oldDirPath, newDirPath, backupDirPath)
