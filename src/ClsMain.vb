@@ -305,8 +305,8 @@ UpdatePatternFile:
         'ICON変更
 
         Try
-            ' Both bounds are inclusive and rows are indexed from zero: fromCounter 2 and toCounter 4 set
-            ' rows 1, 2 and 3 to OK.
+            ' Both bounds are inclusive and rows are indexed from zero: fromCounter 2 and toCounter 4
+            ' set rows 1, 2 and 3 to OK.
             For cnti As Integer = fromCounter To toCounter
                 frmPrg.ImageOK = cnti - 1
             Next
